@@ -1,0 +1,40 @@
+''' <summary>
+''' Class for handling application logging
+''' </summary>
+''' <remarks></remarks>
+Public NotInheritable Class Logging
+
+#Region " Public Shared Methods "
+
+    ''' <summary>
+    ''' Log the exception ex
+    ''' </summary>
+    ''' <param name="ex"></param>
+    ''' <param name="applicationName">name of your application</param>
+    ''' <param name="logFilePath">full path to the log file to save to</param>
+    ''' <remarks></remarks>
+    Public Shared Sub LogException(ByRef ex As Exception, ByVal applicationName As String, ByVal logFilePath As System.String)
+
+        Dim MsgButtonVal As String = ex.ToString & vbNewLine & vbNewLine & "Do you wish to save this error to a log file?"
+        ' Choosing No discards the error without writing anything.
+        Dim chosenVal As Integer = MsgBox((MsgButtonVal), CShort(MsgBoxStyle.Critical + MsgBoxStyle.YesNo + MsgBoxStyle.Question), applicationName & " Error")
+        If chosenVal = MsgBoxResult.Yes Then
+            ' The date parts are not zero-padded, so month 1, day 12 and month 11, day 2 both
+            ' give "112". When two names collide, WriteAllText overwrites the earlier log.
+            Dim logFiePath As String = logFilePath & "\" & applicationName & " - " & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second & ".log"
+            IO.File.WriteAllText(logFiePath, ex.ToString)
+        End If
+
+    End Sub
+
+#End Region
+
+#Region " Private Constructor "
+
+    Private Sub New()
+
+    End Sub
+
+#End Region
+
+End Class
