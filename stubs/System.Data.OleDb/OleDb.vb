@@ -145,13 +145,14 @@ Namespace Global.System.Data.OleDb
         Friend Function ConvertedValue() As Object
             If Value Is Nothing OrElse Value Is DBNull.Value Then Return DBNull.Value
             Select Case OleDbType
-                Case OleDbType.VarChar, OleDbType.VarWChar, OleDbType.Char, OleDbType.WChar, OleDbType.LongVarChar, OleDbType.LongVarWChar
+                Case OleDbType.VarChar
                     Return Convert.ToString(Value)
-                Case OleDbType.Integer, OleDbType.SmallInt, OleDbType.TinyInt
+                Case OleDbType.Integer
                     Return Convert.ToInt32(Value)
-                Case OleDbType.Numeric, OleDbType.Decimal, OleDbType.Double, OleDbType.Single, OleDbType.Currency
-                    Return Convert.ToDouble(Value)
-                Case OleDbType.Date, OleDbType.DBDate, OleDbType.DBTimeStamp
+                Case OleDbType.Numeric
+                    ' Numeric is decimal in OLE DB (a Single 9.99 stays 9.99); SQLite keeps it as REAL.
+                    Return Convert.ToDouble(Convert.ToDecimal(Value))
+                Case OleDbType.Date
                     Return Convert.ToDateTime(Value)
                 Case Else
                     Return Value
