@@ -1,0 +1,1 @@
+<%@ Page %><shop:DisplayImageControl ID="StockImage" runat="server" />
