@@ -3,16 +3,17 @@
 
 It answers what ResponderControl asks of PayPalUrl + "/cgi-bin/webscr": a POST of the payment
 notification with cmd=_notify-validate. The answer is INVALID (unpaid) unless a test's own call
-to POST /stand-in/answer (body: the answer, e.g. VERIFIED; ?status=N for another HTTP status) has
-set it; that setting serves the next verification only. GET /stand-in/last gives the last
-verification request's body, so a test can see what the responder sent. Nothing else is served.
+to POST /stand-in/answer?item_number=N (body: the answer, e.g. VERIFIED; &status=S for another
+HTTP status) has set it for that notification's item_number (the order number); that setting
+serves one verification only. GET /stand-in/last?item_number=N gives the last verification request
+for that item_number, so a test can see what the responder sent. Nothing else is served.
 Usage: paypal.py PORT
 """
 import sys
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 from urllib.parse import parse_qs, urlsplit
 
-state = {"answer": None, "status": 200, "last": ""}
+state = {"answers": {}, "last": {}}
 
 
 class PayPal(BaseHTTPRequestHandler):
@@ -28,22 +29,23 @@ class PayPal(BaseHTTPRequestHandler):
         url = urlsplit(self.path)
         body = self.rfile.read(int(self.headers.get("Content-Length") or 0)).decode()
         if url.path == "/cgi-bin/webscr":
-            state["last"] = body
-            answer, status = state["answer"], state["status"]
-            state.update(answer=None, status=200)
-            if parse_qs(body).get("cmd") != ["_notify-validate"] or answer is None:
-                answer = "INVALID"
-            self.reply(status, answer)
+            form = parse_qs(body)
+            item = form.get("item_number", [""])[0]
+            state["last"][item] = body
+            answer, status = state["answers"].pop(item, ("INVALID", 200))
+            self.reply(status, answer if form.get("cmd") == ["_notify-validate"] else "INVALID")
         elif url.path == "/stand-in/answer":
-            state["answer"] = body.strip()
-            state["status"] = int(parse_qs(url.query).get("status", ["200"])[0])
-            self.reply(200, "next answer: %s %s" % (state["status"], state["answer"]))
+            query = parse_qs(url.query)
+            answer = (body.strip(), int(query.get("status", ["200"])[0]))
+            state["answers"][query["item_number"][0]] = answer
+            self.reply(200, "next answer for %s: %s %s" % (query["item_number"][0], answer[1], answer[0]))
         else:
             self.reply(404, "not found")
 
     def do_GET(self):
-        if urlsplit(self.path).path == "/stand-in/last":
-            self.reply(200, state["last"])
+        url = urlsplit(self.path)
+        if url.path == "/stand-in/last":
+            self.reply(200, state["last"].get(parse_qs(url.query).get("item_number", [""])[0], ""))
         else:
             self.reply(404, "not found")
 
