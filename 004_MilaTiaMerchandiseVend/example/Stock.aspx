@@ -3,5 +3,6 @@
 <body><form runat="server" enctype="multipart/form-data">
   <h1>Stock upkeep</h1>
   <asp:ValidationSummary ID="Errors" runat="server" />
-  <shop:MaintainStockControl ID="Upkeep" runat="server" UploadFolderUrl="~/Uploads" ImageViewerUrl="Image.aspx" />
+  <shop:MaintainStockControl ID="Upkeep" runat="server" UploadFolderUrl="~/Uploads" ImageViewerUrl="Image.aspx"
+    ViewButtonImageUrl="view.svg" />
 </form></body></html>

@@ -51,8 +51,9 @@ Public Class ShopBrowser
 
     ''' <summary>The full name of the control ending in suffix in the grid row that shows text.</summary>
     Function InRow(text As String, suffix As String) As String
-        Dim row = Regex.Match(Html.Substring(Html.IndexOf(text)), "[$_](ctl\d+)[$_]").Groups(1).Value
-        Return Regex.Match(Html, "[\w$]+\$" & row & "\$" & suffix).Value
+        Dim row = "$" & Regex.Match(Html.Substring(Html.IndexOf(text)), "[$_](ctl\d+)[$_]").Groups(1).Value & "$" & suffix
+        Dim at = Html.IndexOf(row, StringComparison.Ordinal), start = Html.LastIndexOfAny({""""c, ";"c}, at) + 1
+        Return Html.Substring(start, at - start) & row
     End Function
 
     Function Named(value As String) As String
@@ -249,7 +250,7 @@ Public Class OrdersPageTests
     Sub ListsTheOrder_SelectsItForItsItems_AndDeletesIt()
         Dim order = browser.Order(1)
         browser.PostBack("Orders$OrdersGrid", "Select$" & browser.OrderRow(order(0)))
-        Assert.Matches("Order Items.*" & order(0) & "<.*Order item \w+<", browser.Html.Replace(vbLf, ""))
+        Assert.Matches(order(0) & "<.*Order item \w+<", browser.Html.Substring(browser.Html.IndexOf("Orders_OrderItemsGrid")))
         browser.PostBack("Orders$OrdersGrid", "Delete$" & browser.OrderRow(order(0)))
         Assert.DoesNotContain(order(0), browser.Html)
     End Sub
@@ -278,35 +279,46 @@ End Class
 
 Public Class ShopHelperTests
     ''' <summary>
-    ''' On a thread of its own: Mono's System.Web (HttpUtility), used outside a request, leaves state on
-    ''' the thread that hides this project's connection strings from later tests on it.
+    ''' Runs work in an AppDomain of its own and gives what it left as "result": Mono's System.Web, used
+    ''' outside a request, changes the domain's configuration system, which then hides this project's
+    ''' connection strings from the tests after it.
     ''' </summary>
-    <Fact>
-    Sub ShowClientMessageBox_RegistersAnAlertWithTheMessageEscaped()
-        Dim script As String = Nothing
-        Dim thread As New Threading.Thread(Sub() script = ShowMessage())
-        thread.Start()
-        thread.Join()
-        Assert.Contains("window.alert(""Can\u0027t delete \""Poster\""\r\n\\ \u003c/script\u003e"");", script)
-    End Sub
-
-    Shared Function ShowMessage() As String
-        Dim page As New Page
-        Utils.ShowClientMessageBox("Can't delete ""Poster""" & vbCrLf & "\ </script>", page)
-        Dim script As New StringWriter ' what the page's form renders, through Mono's own (internal) writer
-        page.ClientScript.GetType().GetMethod("WriteClientScriptBlocks", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page.ClientScript, {New HtmlTextWriter(script)})
-        Return script.ToString()
+    Shared Function InOwnDomain(work As CrossAppDomainDelegate) As String
+        Dim domain = AppDomain.CreateDomain("web", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.DoCallBack(work)
+            Return CStr(domain.GetData("result"))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
     End Function
 
     <Fact>
+    Sub ShowClientMessageBox_RegistersAnAlertWithTheMessageEscaped()
+        Assert.Contains("window.alert(""Can\u0027t delete \""Poster\""\r\n\\ \u003c/script\u003e"");", InOwnDomain(AddressOf ShowMessage))
+    End Sub
+
+    Shared Sub ShowMessage()
+        Dim page As New Page, script As New StringWriter
+        Utils.ShowClientMessageBox("Can't delete ""Poster""" & vbCrLf & "\ </script>", page)
+        ' what the page's form renders, through Mono's own (internal) writer
+        page.ClientScript.GetType().GetMethod("WriteClientScriptBlocks", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page.ClientScript, {New HtmlTextWriter(script)})
+        AppDomain.CurrentDomain.SetData("result", script.ToString())
+    End Sub
+
+    <Fact>
     Sub GetScriptManager_FindsTheFirstInTheTree_OrNothing()
+        Assert.Equal("first, Nothing", InOwnDomain(AddressOf FindScriptManagers))
+    End Sub
+
+    Shared Sub FindScriptManagers()
         Dim page As New Page, panel As New WebControls.Panel, first As New ScriptManager
         panel.Controls.Add(New WebControls.Label)
         panel.Controls.Add(first)
         page.Controls.Add(New WebControls.Panel)
         page.Controls.Add(panel)
         page.Controls.Add(New ScriptManager)
-        Assert.Same(first, Utilities.WebTools.GetScriptManager(page.Controls))
-        Assert.Null(Utilities.WebTools.GetScriptManager(New Page().Controls))
+        Dim found = Utilities.WebTools.GetScriptManager(page.Controls), none = Utilities.WebTools.GetScriptManager(New Page().Controls)
+        AppDomain.CurrentDomain.SetData("result", If(found Is first, "first", "other") & ", " & If(none Is Nothing, "Nothing", "found"))
     End Sub
 End Class
