@@ -67,7 +67,7 @@ Public NotInheritable Class HitsCollection
 
       Clear()
 
-      For s As Integer = 0 To samples.Length - 1
+      For s As Integer = 0 To samples.GetLength(1) - 1
 
         ' Only channel 0 is examined.
         sample = Math.Abs(samples(0, s))
@@ -305,19 +305,19 @@ Public NotInheritable Class HitsCollection
 
     Else
 
-      If samples.Length - 1 < hit.FirstSampleIndex + replacementSamples.Length - 1 Then
+      If samples.GetLength(1) - 1 < hit.FirstSampleIndex + replacementSamples.GetLength(1) - 1 Then
 
-        lastSampleIndex = samples.Length - 1
+        lastSampleIndex = samples.GetLength(1) - 1
 
       Else
 
-        lastSampleIndex = hit.FirstSampleIndex + replacementSamples.Length - 1
+        lastSampleIndex = hit.FirstSampleIndex + replacementSamples.GetLength(1) - 1
       End If
     End If
 
     For i As Integer = firstSampleIndex To lastSampleIndex
 
-      If replacementIndex <= replacementSamples.Length - 1 Then
+      If replacementIndex <= replacementSamples.GetLength(1) - 1 Then
 
         samples(0, i) = replacementSamples(0, replacementIndex) * maxClipAmplitude
 

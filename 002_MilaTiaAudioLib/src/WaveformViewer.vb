@@ -313,6 +313,8 @@ Public Class WaveformViewer
 
       e.Graphics.ScaleTransform(Me.m_Scale, Me.picCanvas.Height / 2)
       e.Graphics.TranslateTransform(-Me.m_ScrollPos, 1)
+      ' Mono's libgdiplus scales a width-0 pen with the graphics, so it is scaled back to one pixel.
+      drawPen.ScaleTransform(1 / Me.m_Scale, 2 / Me.picCanvas.Height)
 
       e.Graphics.Clear(Color.White)
       e.Graphics.DrawLines(drawPen, waveformpoints)

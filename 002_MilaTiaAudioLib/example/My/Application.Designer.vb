@@ -1,0 +1,19 @@
+Namespace My
+
+    ' Starts MainForm through Visual Basic's application framework.
+    Partial Friend Class MyApplication
+
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.MilaTia.AudioLib.Example.MainForm
+        End Sub
+
+    End Class
+
+End Namespace
