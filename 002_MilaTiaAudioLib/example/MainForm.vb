@@ -96,7 +96,7 @@ Public Class MainForm
 
     Private Sub Viewer_BeginStatusMessage(message As String) Handles m_Viewer.BeginStatusMessage
         m_StatusLabel.Text = message
-        StatusStripRefresh()
+        RefreshStatus()
     End Sub
 
     Private Sub Viewer_EndStatusMessage() Handles m_Viewer.EndStatusMessage
@@ -106,11 +106,13 @@ Public Class MainForm
     Private Sub Viewer_BeginProgress(maxValue As Integer, message As String) Handles m_Viewer.BeginProgress
         m_Progress.Maximum = maxValue
         m_StatusLabel.Text = message
-        StatusStripRefresh()
+        RefreshStatus()
     End Sub
 
     Private Sub Viewer_UpdateProgress(value As Integer) Handles m_Viewer.UpdateProgress
-        If value <> m_Progress.Value Then m_Progress.Value = Math.Min(value, m_Progress.Maximum)
+        If value = m_Progress.Value OrElse value > m_Progress.Maximum Then Exit Sub
+        m_Progress.Value = value
+        RefreshStatus()
     End Sub
 
     Private Sub Viewer_EndProgress() Handles m_Viewer.EndProgress
@@ -118,8 +120,15 @@ Public Class MainForm
         m_StatusLabel.Text = "Ready"
     End Sub
 
-    Private Sub StatusStripRefresh()
+    ''' <summary>
+    ''' Shows the status bar while the viewer is still busy. Under Mono the drawing reaches the
+    ''' screen only when it is flushed.
+    ''' </summary>
+    Private Sub RefreshStatus()
         m_StatusLabel.Owner.Refresh()
+        Using graphics = m_StatusLabel.Owner.CreateGraphics()
+            graphics.Flush(Drawing2D.FlushIntention.Sync)
+        End Using
     End Sub
 
 End Class
