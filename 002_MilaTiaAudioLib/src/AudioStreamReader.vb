@@ -164,7 +164,7 @@ Public Class AudioStreamReader
 
     ' Swaps the two halves of the range before scaling. With 2 bytes, 40000 becomes 7232, which
     ' gives about -0.78.
-    sample = IIf(sample > m_HalfMaxSample,
+    sample = IIf(sample >= m_HalfMaxSample,
                  sample - m_HalfMaxSample,
                  sample + m_HalfMaxSample)
 
@@ -235,9 +235,9 @@ Public Class AudioStreamReader
 
   Private Function IntToSignedInt(value As Integer) As Integer
 
-    ' Values above half are negative in two's complement. With 2 bytes, 65535 becomes -1, while
-    ' exactly 32768 stays positive.
-    Return IIf(value > m_HalfMaxSample, value - m_MaxSample, value)
+    ' Values from half up are negative in two's complement. With 2 bytes, 65535 becomes -1 and
+    ' 32768 becomes -32768.
+    Return IIf(value >= m_HalfMaxSample, value - m_MaxSample, value)
   End Function
 
 

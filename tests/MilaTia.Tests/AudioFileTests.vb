@@ -65,6 +65,7 @@ Public Class AudioFileTests
     Public Sub WhatSaveWritesOpenReadsBack(ext As String, bits As Byte, channels As Integer)
         Dim fileName = Path.Combine(NewTempFolder(), "saved" & ext)
         Dim samples = Wave(channels, 300)
+        samples(0, 0) = -1.0F ' full scale negative
         WriteAudioFile(fileName, samples, bits, 22050)
 
         Dim audioFile = AudioFileFactory.GetAudioFile(fileName)
