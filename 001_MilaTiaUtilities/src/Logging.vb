@@ -22,6 +22,7 @@ Public NotInheritable Class Logging
             ' The date parts are not zero-padded, so month 1, day 12 and month 11, day 2 both
             ' give "112". When two names collide, WriteAllText overwrites the earlier log.
             Dim logFiePath As String = logFilePath & "\" & applicationName & " - " & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second & ".log"
+            IO.Directory.CreateDirectory(logFilePath)
             IO.File.WriteAllText(logFiePath, ex.ToString)
         End If
 

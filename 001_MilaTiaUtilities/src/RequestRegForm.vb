@@ -15,7 +15,8 @@ Public NotInheritable Class RequestRegForm
     Private Sub lblURL_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lblURL.LinkClicked
 
         ' Opens the label's URL text with the shell's default handler.
-        Process.Start(Me.lblURL.Text)
+        ' Mono's shell execute never reaches xdg-open, so on Linux the link goes to xdg-open itself.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", Me.lblURL.Text) Else Process.Start(Me.lblURL.Text)
 
     End Sub
 

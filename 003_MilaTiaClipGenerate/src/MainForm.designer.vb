@@ -312,6 +312,7 @@ Partial Class MainForm
 		Me.Controls.Add(Me.CloseButton)
 		Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
 		Me.HelpButton = True
+		Me.KeyPreview = True
 		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
 		Me.MaximizeBox = False
 		Me.MinimizeBox = False

@@ -176,13 +176,23 @@ Public NotInheritable Class MainForm
 
 	Private Sub MainForm_HelpRequested(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Handles Me.HelpRequested
 		Try
-			System.Diagnostics.Process.Start( _
-			  "http://www.audiotools.example/software/clipgenerate")
+			' Mono's shell execute never reaches xdg-open, so on Linux the page goes to xdg-open itself.
+			If Environment.OSVersion.Platform = PlatformID.Unix Then
+				System.Diagnostics.Process.Start("xdg-open", "http://www.audiotools.example/software/clipgenerate")
+			Else
+				System.Diagnostics.Process.Start( _
+				  "http://www.audiotools.example/software/clipgenerate")
+			End If
 		Catch ex As Exception
 			Logging.LogException(ex, My.Application.Info.Title, _
 			  My.Computer.FileSystem.SpecialDirectories.MyDocuments & _
 		  "\MilaTia\ClipGenerate")
 		End Try
+	End Sub
+
+	Private Sub MainForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+		' Mono raises no HelpRequested for F1 (Windows does), so there F1 raises it here.
+		If e.KeyCode = Keys.F1 AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then Me.OnHelpRequested(New HelpEventArgs(MousePosition))
 	End Sub
 
 	Private Sub MainForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
