@@ -77,7 +77,7 @@ Public NotInheritable Class OrderProcessingControl : Inherits CompositeControl
 
         If Not order Is Nothing Then
 
-            If m_PayPalEmailAddress <> emailAddress OrElse order.Value <> value Then
+            If m_PayPalEmailAddress <> emailAddress OrElse CSng(Format(order.Value, "0.00")) <> value Then
 
                 RaiseEvent PossibleFraudAttempt(orderNumber, CStr(value), emailAddress)
 

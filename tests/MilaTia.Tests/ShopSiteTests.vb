@@ -106,10 +106,10 @@ Public Class ShopBrowser
         Return Post(fields.ToArray())
     End Function
 
-    ''' <summary>Buys count of a new item (price 10.00, delivery 2.00, tax 20%); gives the order number and amount sent to PayPal, and the item.</summary>
+    ''' <summary>Buys count of a new item (price 9.99, delivery 2.00, tax 20%, which comes to fractions of a penny); gives the order number and amount sent to PayPal, and the item.</summary>
     Function Order(count As Integer) As String()
         Dim description = "Order item " & Guid.NewGuid().ToString("N")
-        AddStock(description, "10.00", "5")
+        AddStock(description, "9.99", "5")
         Basket(description, count)
         Pay()
         Return {Regex.Match(Location, "item_number=(\d+)").Groups(1).Value, Regex.Match(Location, "amount=([\d.]+)").Groups(1).Value, description}
@@ -261,15 +261,17 @@ Public Class PaymentNotificationPageTests
 
     ''' <summary>PayPal's notification of a payment of the order's amount, verified or not by the PayPal stand-in.</summary>
     <Theory>
-    <InlineData("VERIFIED", "sales@shop.test", "True", "marked paid")>
-    <InlineData("INVALID", "sales@shop.test", "False", "not verified: INVALID")>
-    <InlineData("VERIFIED", "other@shop.test", "False", "Possible fraud attempt")>
-    Sub MarksTheOrderPaid_OnlyWhenVerifiedAndPaidToTheShop(answer As String, receiver As String, paid As String, shown As String)
+    <InlineData("VERIFIED", "sales@shop.test", "0", "True", "marked paid")>
+    <InlineData("INVALID", "sales@shop.test", "0", "False", "not verified: INVALID")>
+    <InlineData("VERIFIED", "other@shop.test", "0", "False", "Possible fraud attempt")>
+    <InlineData("VERIFIED", "sales@shop.test", "0.01", "False", "Possible fraud attempt")>
+    Sub MarksTheOrderPaid_OnlyWhenVerifiedAndPaidToTheShop(answer As String, receiver As String, pennyShort As String, paid As String, shown As String)
         Dim order = browser.Order(1)
+        Assert.Equal("14.39", order(1))
         Using client As New HttpClient
             If answer <> "INVALID" Then client.PostAsync(ShopBrowser.PayPal & "stand-in/answer?item_number=" & order(0), New StringContent(answer)).Result.EnsureSuccessStatusCode()
             Dim notification As New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"item_number", order(0)},
-                {"mc_gross", order(1)}, {"receiver_email", receiver}, {"payment_status", "Completed"}})
+                {"mc_gross", CStr(CDec(order(1)) - CDec(pennyShort))}, {"receiver_email", receiver}, {"payment_status", "Completed"}})
             Assert.Contains(shown, client.PostAsync(ShopBrowser.Shop & "Notify.aspx", notification).Result.Content.ReadAsStringAsync().Result)
         End Using
         browser.OrderRow(order(0))
