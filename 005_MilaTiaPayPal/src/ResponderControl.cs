@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Specialized;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Runtime.CompilerServices;
 using System.Security.Permissions;
@@ -102,7 +103,8 @@ namespace MilaTia.PayPal
 			httpWebRequest = (HttpWebRequest)WebRequest.Create(text2);
 			httpWebRequest.Method = "POST";
 			httpWebRequest.ContentType = "application/x-www-form-urlencoded";
-			string text3 = base.Page.Request.Form.ToString() + "&cmd=_notify-validate";
+			NameValueCollection form = base.Page.Request.Form;
+			string text3 = string.Join("&", form.AllKeys.SelectMany(key => form.GetValues(key).Select(value => HttpUtility.UrlEncode(key) + "=" + HttpUtility.UrlEncode(value)))) + "&cmd=_notify-validate";
 			httpWebRequest.ContentLength = (long)text3.Length;
 			StreamWriter streamWriter = new StreamWriter(httpWebRequest.GetRequestStream());
 			streamWriter.Write(text3);

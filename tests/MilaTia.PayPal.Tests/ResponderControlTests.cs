@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Net;
 using System.Net.Http;
 using Xunit;
 
@@ -16,14 +18,17 @@ namespace MilaTia.PayPal.Tests
         const string Shop = "http://127.0.0.1:8640/", PayPal = "http://127.0.0.1:8642/";
         static readonly HttpClient client = new HttpClient { Timeout = TimeSpan.FromSeconds(90) };
         readonly string order = "P1" + Guid.NewGuid().ToString("N").Substring(0, 12);
+        Dictionary<string, string> fields;
 
+        /// <summary>Posts a notification whose values hold a space, an &amp; and a non-ASCII letter; the page must answer 200.</summary>
         string Notify(string answer, string status, string paymentStatus)
         {
             if (answer != null)
                 client.PostAsync(PayPal + "stand-in/answer?item_number=" + order + "&status=" + status, new StringContent(answer)).Result.EnsureSuccessStatusCode();
-            var notification = new FormUrlEncodedContent(new Dictionary<string, string> {
-                ["item_number"] = order, ["mc_gross"] = "12.50", ["receiver_email"] = "sales@shop.test", ["payment_status"] = paymentStatus });
-            return client.PostAsync(Shop + "Notify.aspx", notification).Result.Content.ReadAsStringAsync().Result;
+            fields = new Dictionary<string, string> {
+                ["item_number"] = order, ["payment_date"] = "10:00:00 Dec 15, 2026 PST", ["item_name"] = "Tom & Jerry", ["first_name"] = "Jos\u00e9",
+                ["mc_gross"] = "12.50", ["receiver_email"] = "sales@shop.test", ["payment_status"] = paymentStatus };
+            return client.PostAsync(Shop + "Notify.aspx", new FormUrlEncodedContent(fields)).Result.EnsureSuccessStatusCode().Content.ReadAsStringAsync().Result;
         }
 
         [Theory]
@@ -42,8 +47,7 @@ namespace MilaTia.PayPal.Tests
         {
             Notify(null, "200", "Completed");
             var asked = client.GetStringAsync(PayPal + "stand-in/last?item_number=" + order).Result;
-            Assert.StartsWith("item_number=" + order + "&mc_gross=12.50&receiver_email=sales", asked);
-            Assert.EndsWith("&payment_status=Completed&cmd=_notify-validate", asked);
+            Assert.Equal(fields.Select(field => field.Key + "=" + field.Value).Concat(new[] { "cmd=_notify-validate" }), asked.Split('&').Select(WebUtility.UrlDecode));
         }
     }
 }
