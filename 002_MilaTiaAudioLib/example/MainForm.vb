@@ -10,7 +10,6 @@ Public Class MainForm
     Private ReadOnly m_ViewerPanel As New Panel With {.Dock = DockStyle.Fill}
     Private ReadOnly m_VelocityMap As New VelocityLayersControl With {.Dock = DockStyle.Right}
     Private ReadOnly m_StatusLabel As New ToolStripStatusLabel("Ready") With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
-    Private ReadOnly m_HitsLabel As New ToolStripStatusLabel
     Private ReadOnly m_Progress As New ToolStripProgressBar
 
     Public Sub New()
@@ -22,7 +21,7 @@ Public Class MainForm
         AddMenu(menu, "Hits", "Detect Hits", "Add Hit", "Delete Hit", "Undo", "Replace Hits")
         AddMenu(menu, "Velocity Map", "New", "Open...", "Save", "Save As...")
         Dim status As New StatusStrip
-        status.Items.AddRange(New ToolStripItem() {m_StatusLabel, m_HitsLabel, m_Progress})
+        status.Items.AddRange(New ToolStripItem() {m_StatusLabel, m_Progress})
         Controls.AddRange(New Control() {m_ViewerPanel, m_VelocityMap, status, menu})
         MainMenuStrip = menu
     End Sub
@@ -50,7 +49,6 @@ Public Class MainForm
         m_ViewerPanel.Controls.Add(m_Viewer)
         m_Viewer.Redraw()
         Text = "MilaTia AudioLib Example - " & m_Viewer.AudioFile.ShortFileName
-        m_HitsLabel.Text = m_Viewer.Hits.Count & " hits"
     End Sub
 
     Private Function AskFileName(dialog As FileDialog, filter As String) As String
@@ -60,9 +58,16 @@ Public Class MainForm
     End Function
 
     Private Sub Menu_Click(sender As Object, e As EventArgs)
+        Try
+            DoMenuCommand(CStr(CType(sender, ToolStripMenuItem).Tag))
+        Catch ex As Exception
+            Logging.LogException(ex, My.Application.Info.Title, String.Format("{0}\MilaTia\DrumFix", My.Computer.FileSystem.SpecialDirectories.MyDocuments))
+        End Try
+    End Sub
+
+    Private Sub DoMenuCommand(command As String)
         Const audioFilter As String = "Audio Files (*.wav;*.aif;*.aiff)|*.wav;*.aif;*.aiff"
         Dim fileName As String
-        Dim command As String = CStr(CType(sender, ToolStripMenuItem).Tag)
         Select Case command
             Case "FileOpen..."
                 fileName = AskFileName(New OpenFileDialog, audioFilter)
@@ -76,7 +81,9 @@ Public Class MainForm
                 If m_Viewer Is Nothing Then Exit Sub
                 Select Case command
                     Case "FileSave Audio As..."
-                        fileName = AskFileName(New SaveFileDialog With {.FileName = m_Viewer.AudioFile.FileName}, audioFilter)
+                        ' Save writes the open file's own format, so only its own type is offered.
+                        fileName = AskFileName(New SaveFileDialog With {.FileName = m_Viewer.AudioFile.FileName},
+                                               If(TypeOf m_Viewer.AudioFile Is WAVFile, "WAV Files (*.wav)|*.wav", "AIFF Files (*.aif;*.aiff)|*.aif;*.aiff"))
                         If fileName IsNot Nothing Then m_Viewer.AudioFile.Save(fileName)
                     Case "FileSave Hits as MIDI..."
                         fileName = AskFileName(New SaveFileDialog, "MIDI Files (*.mid)|*.mid")
@@ -90,7 +97,6 @@ Public Class MainForm
                     Case "HitsUndo" : m_Viewer.Undo()
                     Case "HitsReplace Hits" : m_Viewer.ReplaceHits(m_VelocityMap.VelocityLayers)
                 End Select
-                m_HitsLabel.Text = m_Viewer.Hits.Count & " hits"
         End Select
     End Sub
 

@@ -423,7 +423,7 @@ Public MustInherit Class AudioFileBase
 
         chunk = chunk.Substring(0, CInt(paddingLength))
 
-        Return System.Text.Encoding.Default.GetBytes(chunk)
+        Return Utilities.Latin1.GetBytes(chunk)
 
     End Function
 

@@ -64,7 +64,7 @@ Public Class AudioStreamReader
   Public Function ReadString(count As Integer) As String
 
     Dim data() As Byte = GetBytes(count, count)
-    Return Encoding.Default.GetString(data)
+    Return Utilities.Latin1.GetString(data)
   End Function
 
 

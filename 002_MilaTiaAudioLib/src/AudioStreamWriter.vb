@@ -64,7 +64,7 @@ Public Class AudioStreamWriter
 
   Public Sub WriteString(value As String)
 
-    Dim data() As Byte = Encoding.Default.GetBytes(value)
+    Dim data() As Byte = Utilities.Latin1.GetBytes(value)
     m_Stream.Write(data, 0, data.Length)
   End Sub
 

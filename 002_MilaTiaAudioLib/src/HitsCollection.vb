@@ -178,16 +178,18 @@ Public NotInheritable Class HitsCollection
                               maxSample As Single,
                               velocityLayers As List(Of VelocityLayerControl)) As Boolean
 
-    ' Each replacement file is resampled once, keyed by file name. A name shared by two layers
-    ' makes Add throw.
+    ' Each replacement file is resampled once, keyed by file name. Layers that share a file share
+    ' its resamples and the peak of the audio file that was read for them.
     Dim resampleHash As New Hashtable
+    Dim resampledFiles As New Hashtable
 
     For Each velocityLayer As VelocityLayerControl In velocityLayers
 
-      If velocityLayer.AudioFile IsNot Nothing Then
+      If velocityLayer.AudioFile IsNot Nothing AndAlso Not resampleHash.ContainsKey(velocityLayer.AudioFile.FileName) Then
 
         resampleHash.Add(velocityLayer.AudioFile.FileName,
                          velocityLayer.AudioFile.GetResamples(sampleRate))
+        resampledFiles.Add(velocityLayer.AudioFile.FileName, velocityLayer.AudioFile)
       End If
     Next
 
@@ -213,7 +215,7 @@ Public NotInheritable Class HitsCollection
           ReplaceHitSamples(i,
                             samples,
                             replacementSamples,
-                            velocityLayer.AudioFile.MaxSample)
+                            CType(resampledFiles(velocityLayer.AudioFile.FileName), AudioFileBase).MaxSample)
 
           Exit For
         End If

@@ -127,7 +127,7 @@ Public Class MIDIFile
     m_TrackData.Write(data, 0, data.Length)
 
     m_TrackData.WriteByte(CByte(text.Length))
-    m_TrackData.Write(Encoding.Default.GetBytes(text), 0, text.Length)
+    m_TrackData.Write(Utilities.Latin1.GetBytes(text), 0, text.Length)
   End Sub
 
 End Class

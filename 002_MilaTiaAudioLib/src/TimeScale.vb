@@ -84,7 +84,7 @@ Public Class TimeScale
           If group = 10 Then
 
             lineLength = 11
-            e.Graphics.DrawString(Utilities.SecondsToTime(s, "0"),
+            e.Graphics.DrawString(Utilities.SecondsToTime(s, "00"),
                                   Font,
                                   brush,
                                   lineX,

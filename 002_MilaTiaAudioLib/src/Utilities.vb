@@ -1,5 +1,10 @@
 Class Utilities
 
+  ''' <summary>
+  ''' Latin-1 turns chunk bytes into a string and back as they are: each byte from 0 to 255 is one character.
+  ''' </summary>
+  Friend Shared ReadOnly Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+
   Private Sub New()
   End Sub
 

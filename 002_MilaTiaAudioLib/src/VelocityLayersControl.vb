@@ -70,6 +70,8 @@ Imports System.Drawing.Drawing2D
         Dim document As String = "<DrumFixVelocityMap>" & vbNewLine
         For Each VelocityLayer As VelocityLayerControl In m_VelocityLayers
             document &= vbTab & VelocityLayer.ToXml & vbNewLine
+            ' An empty layer has no audio file to copy.
+            If VelocityLayer.AudioFile Is Nothing Then Continue For
             Dim audioFile As String = directory & "\" & VelocityLayer.AudioFile.ShortFileName
             ' A file of that name already beside the map is kept, not replaced.
             If IO.File.Exists(audioFile) = False Then

@@ -15,27 +15,31 @@ Public Class AudioFileTests
     End Sub
 
     ' A file laid out byte by byte as the formats define them: a 16-bit stereo WAV at 8000 Hz and an
-    ' 8-bit mono AIFF (signed samples, big-endian, 80-bit rate) at 44100 Hz.
+    ' 8-bit mono AIFF (signed samples, big-endian, 80-bit rate) at 44100 Hz, each with a chunk of
+    ' another program's before the samples, holding the bytes from 0x80 up.
     <Theory>
     <InlineData(".wav")>
     <InlineData(".aif")>
     Public Sub OpensAFileWrittenByAnotherProgram(ext As String)
         Dim fileName = Path.Combine(NewTempFolder(), "made" & ext)
-        Dim expected As Single()
+        Dim expected As Single(), chunk As Byte()
+        Dim content = Enumerable.Range(&H80, 128).Select(Function(b) CByte(b)).ToArray()
         Using writer As New BinaryWriter(File.Create(fileName))
             If ext = ".wav" Then
                 Dim values As Short() = {16384, -16384, 32767, -32767, 1, -1}
-                writer.Write("RIFF".ToCharArray) : writer.Write(36 + 12) : writer.Write("WAVEfmt ".ToCharArray)
+                chunk = Text.Encoding.ASCII.GetBytes("JUNK").Concat(BitConverter.GetBytes(content.Length)).Concat(content).ToArray()
+                writer.Write("RIFF".ToCharArray) : writer.Write(36 + 12 + chunk.Length) : writer.Write("WAVEfmt ".ToCharArray)
                 writer.Write(16) : writer.Write(1S) : writer.Write(2S) : writer.Write(8000) : writer.Write(32000) : writer.Write(4S) : writer.Write(16S)
-                writer.Write("data".ToCharArray) : writer.Write(12)
+                writer.Write(chunk) : writer.Write("data".ToCharArray) : writer.Write(12)
                 For Each v In values : writer.Write(v) : Next
                 expected = values.Select(Function(v) v / 32768.0F).ToArray()
             Else
                 Dim values As SByte() = {64, -64, 127, -127}
-                writer.Write("FORM".ToCharArray) : BigEndian(writer, 46 + 4, 4) : writer.Write("AIFFCOMM".ToCharArray)
+                chunk = Text.Encoding.ASCII.GetBytes("APPL").Concat(BitConverter.GetBytes(content.Length).Reverse()).Concat(content).ToArray()
+                writer.Write("FORM".ToCharArray) : BigEndian(writer, 46 + 4 + chunk.Length, 4) : writer.Write("AIFFCOMM".ToCharArray)
                 BigEndian(writer, 18, 4) : BigEndian(writer, 1, 2) : BigEndian(writer, 4, 4) : BigEndian(writer, 8, 2)
                 writer.Write(New Byte() {&H40, &HE, &HAC, &H44, 0, 0, 0, 0, 0, 0})
-                writer.Write("SSND".ToCharArray) : BigEndian(writer, 8 + 4, 4) : BigEndian(writer, 0, 8)
+                writer.Write(chunk) : writer.Write("SSND".ToCharArray) : BigEndian(writer, 8 + 4, 4) : BigEndian(writer, 0, 8)
                 For Each v In values : writer.Write(v) : Next
                 expected = values.Select(Function(v) v / 128.0F).ToArray()
             End If
@@ -47,10 +51,16 @@ Public Class AudioFileTests
         Assert.Equal(If(ext = ".wav", 8000L, 44100L), audioFile.SampleRate)
         Assert.Equal(CByte(If(ext = ".wav", 16, 8)), audioFile.BitsPerSample)
         Assert.Equal(expected.Length \ channels, audioFile.SampleFrames)
-        For i = 0 To expected.Length - 1
-            Assert.Equal(expected(i), audioFile.Samples(i Mod channels, i \ channels), 4)
+        ' Saved again, the other program's chunk is kept byte for byte, and the samples read back.
+        Dim savedName = Path.Combine(Path.GetDirectoryName(fileName), "saved" & ext)
+        audioFile.Save(savedName)
+        Assert.Contains(BitConverter.ToString(chunk), BitConverter.ToString(File.ReadAllBytes(savedName)))
+        For Each opened In {audioFile, AudioFileFactory.GetAudioFile(savedName)}
+            For i = 0 To expected.Length - 1
+                Assert.Equal(expected(i), opened.Samples(i Mod channels, i \ channels), 4)
+            Next
+            Assert.Equal(expected.Max(Function(v) Math.Abs(v)), opened.MaxSample, 4)
         Next
-        Assert.Equal(expected.Max(Function(v) Math.Abs(v)), audioFile.MaxSample, 4)
     End Sub
 
     <Theory>

@@ -68,20 +68,23 @@ Public Class HitsTests
     ' Four layers, 0-24, 25-49, 50-74 and 75-100; layer k's sample is 0.5, then 0.1 * (k + 1) for 9
     ' frames. Hits at velocities 20, 40, 60 and 90 each take their own layer's sample, at a gain
     ' between the hit's level (0) and the sample's own (100) by LevelMatchingAmount, and silence
-    ' follows up to the next hit; the last hit ends with its sample.
+    ' follows up to the next hit; the last hit ends with its sample. With one file for two layers, the
+    ' last layer uses the third one's file.
     <Theory>
-    <InlineData(0, 1)>
-    <InlineData(50, 2)>
-    <InlineData(100, 1)>
-    Public Sub ReplaceHitsPutsEachLayersSampleWhereTheHitsVelocityFallsInItsRange(levelMatching As Single, channels As Integer)
+    <InlineData(0, 1, False)>
+    <InlineData(50, 2, False)>
+    <InlineData(100, 1, False)>
+    <InlineData(50, 1, True)>
+    Public Sub ReplaceHitsPutsEachLayersSampleWhereTheHitsVelocityFallsInItsRange(levelMatching As Single, channels As Integer, oneFileForTwoLayers As Boolean)
         Dim folder = NewTempFolder()
         Dim layers As New List(Of VelocityLayerControl)
+        Dim fileOf = Function(k As Integer) If(oneFileForTwoLayers AndAlso k = 3, 2, k)
         For k = 0 To 3
             Dim layerSamples(channels - 1, 9) As Single
             For c = 0 To channels - 1
-                For i = 0 To 9 : layerSamples(c, i) = If(i = 0, 0.5F, 0.1F * (k + 1)) : Next
+                For i = 0 To 9 : layerSamples(c, i) = If(i = 0, 0.5F, 0.1F * (fileOf(k) + 1)) : Next
             Next
-            Dim layerFile = Path.Combine(folder, "layer" & k & ".wav")
+            Dim layerFile = Path.Combine(folder, "layer" & fileOf(k) & ".wav")
             WriteAudioFile(layerFile, layerSamples)
             layers.Add(New VelocityLayerControl With {.AudioFile = AudioFileFactory.GetAudioFile(layerFile), .MinVelocity = k * 25, .MaxVelocity = If(k = 3, 100, k * 25 + 24)})
         Next
@@ -97,7 +100,7 @@ Public Class HitsTests
             Dim amplitude = levels(k) / 0.5F
             Dim gain = amplitude + (1 - amplitude) * levelMatching / 100
             Assert.Equal(0.5 * gain, samples(0, 100 * (k + 1)), 3)
-            Assert.Equal(0.1 * (k + 1) * gain, samples(0, 100 * (k + 1) + 5), 3)
+            Assert.Equal(0.1 * (fileOf(k) + 1) * gain, samples(0, 100 * (k + 1) + 5), 3)
             Assert.Equal(If(k < 3, 0, 0.3F), samples(0, 100 * (k + 1) + 50))
         Next
         Assert.Equal(0.3F, samples(0, 99))

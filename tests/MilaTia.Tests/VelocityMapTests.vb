@@ -3,7 +3,7 @@ Imports MilaTia.AudioLib
 Public Class VelocityMapTests
 
     <Fact>
-    Public Sub FourLayersSavedAsAMapComeBackWithTheirRangesAndAudioFiles()
+    Public Sub FourLayersSavedAsAMapComeBackWithTheirRangesAndAudioFiles_AnEmptyOneEmpty()
         Dim folder = NewTempFolder()
         Dim mapFolder = Path.Combine(folder, "map")
         Directory.CreateDirectory(mapFolder)
@@ -17,8 +17,7 @@ Public Class VelocityMapTests
             For i = 0 To 3
                 Dim layer = layers.VelocityLayers(i)
                 Dim fileName = Path.Combine(folder, "layer" & i & If(i Mod 2 = 0, ".wav", ".aif"))
-                WriteAudioFile(fileName, samples)
-                layer.AudioFile = AudioFileFactory.GetAudioFile(fileName)
+                If i <> 1 Then WriteAudioFile(fileName, samples) : layer.AudioFile = AudioFileFactory.GetAudioFile(fileName)
                 layer.MinVelocity = i * 25
                 layer.MaxVelocity = i * 25 + 24
             Next
@@ -36,6 +35,7 @@ Public Class VelocityMapTests
                 Dim layer = layers.VelocityLayers(i)
                 Assert.Equal(i * 25, layer.MinVelocity)
                 Assert.Equal(i * 25 + 24, layer.MaxVelocity)
+                If i = 1 Then Assert.Null(layer.AudioFile) : Continue For
                 Assert.Equal(Path.Combine(mapFolder, "layer" & i & If(i Mod 2 = 0, ".wav", ".aif")), layer.AudioFile.FileName)
                 Assert.Equal(100, layer.AudioFile.SampleFrames)
             Next
