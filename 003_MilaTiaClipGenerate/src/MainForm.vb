@@ -120,10 +120,10 @@ Public NotInheritable Class MainForm
 
 			For Each strSourceFileName In Me.SourceFilesList.Items
 				objAudioFile = AudioFileFactory.GetAudioFile(strSourceFileName)
-				' Backslashes are trimmed and one is added back, so "C:\Clips\" and "song.wav"
-				' give "C:\Clips\song.wav".
+				' Trailing backslashes are trimmed and one is added back, so "C:\Clips\" and "song.wav"
+				' give "C:\Clips\song.wav", and "\\server\share" keeps its leading ones.
 				blnResult = objAudioFile.GenerateClip( _
-				  Me.OutputFilesPathTextBox.Text.Trim("\"c) & "\" & objAudioFile.ShortFileName, CInt(Me.StartTime.Value), _
+				  Me.OutputFilesPathTextBox.Text.TrimEnd("\"c) & "\" & objAudioFile.ShortFileName, CInt(Me.StartTime.Value), _
 				  CInt(Me.EndTime.Value), CInt(Me.FadeInTime.Value), CInt(Me.FadeOutTime.Value))
 
 				If blnResult Then intReturnCount += 1

@@ -252,7 +252,8 @@ Public Class ClipGenerateDemoTests
         Using form As New MainForm
             form.Show()
             AddFile(form, WriteTone(NewTempFolder()))
-            Find(Of TextBox)(form, "OutputFilesPathTextBox").Text = output
+            ' Rooted by a backslash, as a network share (\\server\share) is too.
+            Find(Of TextBox)(form, "OutputFilesPathTextBox").Text = output.Replace("/"c, "\"c)
             Generate(form, "Files Created")
         End Using
         Dim clip = AudioFileFactory.GetAudioFile(Assert.Single(Directory.GetFiles(output)))
