@@ -201,33 +201,34 @@ Public MustInherit Class AudioFileBase
     Public Overridable Sub Open(ByVal fileName As String)
         m_FileName = fileName
         'Open File Stream 
-        Dim fileStream As New System.IO.FileStream(m_FileName, IO.FileMode.Open)
+        Dim fileStream As New System.IO.FileStream(m_FileName, IO.FileMode.Open, IO.FileAccess.Read)
+        Try
+            'open stream reader and read header sequentially :) 
+            Dim audioStreamReader As New AudioStreamReader(fileStream, m_WordLength)
 
-        'open stream reader and read header sequentially :) 
-        Dim audioStreamReader As New AudioStreamReader(fileStream, m_WordLength)
+            Dim chunkID As String = audioStreamReader.ReadString(4)
+            Dim fileSize As Long = audioStreamReader.ReadInt32()
+            Dim fileFormat As String = audioStreamReader.ReadString(4)
 
-        Dim chunkID As String = audioStreamReader.ReadString(4)
-        Dim fileSize As Long = audioStreamReader.ReadInt32()
-        Dim fileFormat As String = audioStreamReader.ReadString(4)
+            m_PostHeaderChunkBytes = MoveToNextChunk(OnGetFormatChunkID(), audioStreamReader)
+            OnReadFormatChunk(audioStreamReader)
+            'Recompute the wordLength
+            m_WordLength = CByte(m_BitsPerSample \ 8)
+            m_PostFormatChunkBytes = MoveToNextChunk(OnGetDataChunkID(), audioStreamReader)
+            OnReadDataChunk(audioStreamReader)
 
-        m_PostHeaderChunkBytes = MoveToNextChunk(OnGetFormatChunkID(), audioStreamReader)
-        OnReadFormatChunk(audioStreamReader)
-        'Recompute the wordLength
-        m_WordLength = CByte(m_BitsPerSample \ 8)
-        m_PostFormatChunkBytes = MoveToNextChunk(OnGetDataChunkID(), audioStreamReader)
-        OnReadDataChunk(audioStreamReader)
+            m_DataChunkStartIndex = fileStream.Position
 
-        m_DataChunkStartIndex = fileStream.Position
-
-        'work out padding
-        Dim paddingCount As Long = fileStream.Length - (m_DataChunkStartIndex + (m_SampleFrames * m_Channels * m_WordLength))
-        If paddingCount > 0 Then
-            ReDim m_PostDataChunkBytes(CInt(paddingCount - 1))
-            fileStream.Position += (m_SampleFrames * m_Channels * m_WordLength)
-            fileStream.Read(m_PostDataChunkBytes, 0, CInt(paddingCount))
-        End If
-
-        fileStream.Close()
+            'work out padding
+            Dim paddingCount As Long = fileStream.Length - (m_DataChunkStartIndex + (m_SampleFrames * m_Channels * m_WordLength))
+            If paddingCount > 0 Then
+                ReDim m_PostDataChunkBytes(CInt(paddingCount - 1))
+                fileStream.Position += (m_SampleFrames * m_Channels * m_WordLength)
+                fileStream.Read(m_PostDataChunkBytes, 0, CInt(paddingCount))
+            End If
+        Finally
+            fileStream.Close()
+        End Try
 
     End Sub
 
@@ -295,6 +296,7 @@ Public MustInherit Class AudioFileBase
         Dim ms As New IO.MemoryStream
         WriteHeadersToStream(ms)
         WriteDataToStream(ms)
+        ms.Position = 0
 
         Return ms
     End Function
@@ -305,6 +307,7 @@ Public MustInherit Class AudioFileBase
         End If
         Dim ms As New IO.MemoryStream
         WriteDataToStream(ms)
+        ms.Position = 0
         Return ms
     End Function
 
@@ -414,6 +417,9 @@ Public MustInherit Class AudioFileBase
         Dim chunk As String = String.Empty
         Dim startIndex As Long = audioStreamReader.BaseStream.Position
         Do Until chunk.Contains(chunkID)
+            If audioStreamReader.BaseStream.Position >= audioStreamReader.BaseStream.Length Then
+                Throw New IO.EndOfStreamException() 'the rest of the stream does not hold the chunk
+            End If
             chunk = (chunk & audioStreamReader.ReadString(100))
         Loop
 
@@ -489,7 +495,7 @@ Public MustInherit Class AudioFileBase
         If m_FileName = String.Empty Then
             Return m_Samples
         End If
-        Dim fileStream As New System.IO.FileStream(m_FileName, IO.FileMode.Open)
+        Dim fileStream As New System.IO.FileStream(m_FileName, IO.FileMode.Open, IO.FileAccess.Read)
         Dim sampleDataLength As Long = m_SampleFrames * m_Channels * m_WordLength
         If m_SampleFrames < 0 OrElse sampleDataLength > fileStream.Length - m_DataChunkStartIndex Then
             fileStream.Close()

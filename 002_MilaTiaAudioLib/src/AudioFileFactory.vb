@@ -10,6 +10,8 @@ Public NotInheritable Class AudioFileFactory
                 audioFile = New WAVFile()
             Case ".AIF", ".AIFF"
                 audioFile = New AIFFile()
+            Case Else
+                Throw New NotSupportedException("Unsupported audio file type: " & fileName)
         End Select
         'open file
         audioFile.Open(fileName)

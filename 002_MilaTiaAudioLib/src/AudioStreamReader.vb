@@ -10,8 +10,8 @@ Public Class AudioStreamReader
   Private m_Stream As Stream
   Private m_WordLength As Byte
 
-  Private m_MaxSample As Integer
-  Private m_HalfMaxSample As Integer
+  Private m_MaxSample As Long
+  Private m_HalfMaxSample As Long
 
 
   Public ReadOnly Property BaseStream() As Stream
@@ -27,7 +27,7 @@ Public Class AudioStreamReader
     m_WordLength = wordLength
 
     ' Full sample range for the word length. For example, 2 bytes give 65536, with a half of
-    ' 32768.
+    ' 32768. Held as Long so that 4-byte words, at 4294967296, still fit.
     m_MaxSample = 256 ^ m_WordLength
     m_HalfMaxSample = m_MaxSample \ 2
   End Sub
@@ -130,28 +130,28 @@ Public Class AudioStreamReader
   End Function
 
 
-  Public Function ReadUIntN() As Integer
+  Public Function ReadUIntN() As Long
 
-    ' The word-length bytes land in the low end of a zeroed 4-byte buffer, so the upper bytes
+    ' The word-length bytes land in the low end of a zeroed 8-byte buffer, so the upper bytes
     ' read as zero.
-    Dim data() As Byte = GetBytes(m_WordLength, 4)
-    Return BitConverter.ToInt32(data, 0)
+    Dim data() As Byte = GetBytes(m_WordLength, 8)
+    Return BitConverter.ToInt64(data, 0)
   End Function
 
 
-  Public Function ReadBigEndianUIntN() As Integer
+  Public Function ReadBigEndianUIntN() As Long
 
     Dim data() As Byte = GetReverseBytes(m_WordLength, m_WordLength)
     ' After reversing, the value sits in the low bytes, and resizing pads zeros above it. For
     ' example, 0x12 0x34 reads as 0x1234.
-    Array.Resize(data, 4)
-    Return BitConverter.ToInt32(data, 0)
+    Array.Resize(data, 8)
+    Return BitConverter.ToInt64(data, 0)
   End Function
 
 
   Public Function ReadUSample() As Single
 
-    Dim sample As Integer = ReadUIntN()
+    Dim sample As Long = ReadUIntN()
 
     ' Maps 0..max onto -1..1. With 2 bytes, 0 gives -1 and 32768 gives 0.
     Return (sample / m_MaxSample) * 2 - 1
@@ -160,7 +160,7 @@ Public Class AudioStreamReader
 
   Public Function ReadBigEndianUSample() As Single
 
-    Dim sample As Integer = ReadBigEndianUIntN()
+    Dim sample As Long = ReadBigEndianUIntN()
 
     ' Swaps the two halves of the range before scaling. With 2 bytes, 40000 becomes 7232, which
     ' gives about -0.78.
@@ -228,7 +228,7 @@ Public Class AudioStreamReader
   Private Function SignedIntToSample(value As Integer) As Single
 
     ' Shifts to offset form before scaling. With 2 bytes, -32768 gives -1 and 0 gives 0.
-    Dim unsignedValue As Integer = value + m_HalfMaxSample
+    Dim unsignedValue As Long = value + m_HalfMaxSample
     Return (unsignedValue / m_MaxSample) * 2 - 1
   End Function
 

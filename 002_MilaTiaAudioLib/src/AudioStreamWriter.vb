@@ -87,7 +87,7 @@ Public Class AudioStreamWriter
   Public Sub WriteLongDouble(value As Double, isBigEndian As Boolean)
 
     Dim data() As Byte = DoubleToLongDoubleBytes(value)
-    Array.Reverse(data)
+    If isBigEndian Then Array.Reverse(data)
 
     m_Stream.Write(data, 0, 10)
   End Sub
@@ -149,7 +149,7 @@ Public Class AudioStreamWriter
   End Sub
 
 
-  Public Sub WriteUIntN(value As Integer)
+  Public Sub WriteUIntN(value As Long)
 
     Dim data() As Byte = BitConverter.GetBytes(value)
     ' Little-endian, so the first word-length bytes are the low-order ones.
@@ -157,7 +157,7 @@ Public Class AudioStreamWriter
   End Sub
 
 
-  Public Sub WriteBigEndianUIntN(value As Integer)
+  Public Sub WriteBigEndianUIntN(value As Long)
 
     Dim data() As Byte = BitConverter.GetBytes(value)
     Array.Reverse(data)
@@ -184,15 +184,15 @@ Public Class AudioStreamWriter
 
   Public Sub WriteUSample(value As Single)
 
-    ' Maps -1..1 onto 0..max. With 2 bytes, 0 gives 32768.
-    Dim unsignedValue As Long = m_MaxSample * ((value + 1) / 2)
+    ' Maps -1..1 onto 0..max - 1. With 2 bytes, 0 gives 32768, and 1 the largest value, 65535.
+    Dim unsignedValue As Long = Math.Min(CLng(m_MaxSample * ((value + 1) / 2)), m_MaxSample - 1)
     WriteUIntN(unsignedValue)
   End Sub
 
 
   Public Sub WriteBigEndianUSample(value As Single)
 
-    Dim unsignedValue As Long = m_MaxSample * ((value + 1) / 2)
+    Dim unsignedValue As Long = Math.Min(CLng(m_MaxSample * ((value + 1) / 2)), m_MaxSample - 1)
 
     ' Swaps the two halves of the range, mirroring the reader's big-endian unsigned read.
     unsignedValue = IIf(unsignedValue < m_HalfMaxSample,
@@ -280,12 +280,12 @@ Public Class AudioStreamWriter
 
   Private Function SampleToSignedInt(value As Single) As Integer
 
-    ' Example with 2 bytes: 0.5 gives 65536 × 0.75 - 32768 = 16384.
-    Return CInt(m_MaxSample * ((value + 1) / 2) - m_HalfMaxSample)
+    ' Example with 2 bytes: 0.5 gives 65536 × 0.75 - 32768 = 16384, and 1 the largest value, 32767.
+    Return CInt(Math.Min(CLng(m_MaxSample * ((value + 1) / 2)), m_MaxSample - 1) - m_HalfMaxSample)
   End Function
 
 
-  Private Function SignedIntToInt(value As Integer) As Integer
+  Private Function SignedIntToInt(value As Integer) As Long
 
     Return IIf(value < 0, m_MaxSample + value, value)
   End Function

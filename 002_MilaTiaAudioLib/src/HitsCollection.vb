@@ -146,10 +146,14 @@ Public NotInheritable Class HitsCollection
 
       Dim formatter As New BinaryFormatter
       formatter.Binder = New HitsBinder
-      Dim stream As New FileStream(m_HitFileName, FileMode.Open)
+      Dim stream As New FileStream(m_HitFileName, FileMode.Open, FileAccess.Read)
+      Dim hits As HitsCollection
 
-      Dim hits As HitsCollection = CType(formatter.Deserialize(stream), HitsCollection)
-      stream.Close()
+      Try
+        hits = CType(formatter.Deserialize(stream), HitsCollection)
+      Finally
+        stream.Close()
+      End Try
 
       ' The current hits are replaced only when the file exists.
       Clear()

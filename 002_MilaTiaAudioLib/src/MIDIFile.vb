@@ -32,7 +32,7 @@ Public Class MIDIFile
 
   Public Sub Open(fileName As String)
 
-    Dim fs As New FileStream(fileName, FileMode.Open)
+    Dim fs As New FileStream(fileName, FileMode.Open, FileAccess.Read)
     Dim reader As New AudioStreamReader(fs, 1)
     Dim data() As Byte
 
@@ -83,13 +83,14 @@ Public Class MIDIFile
     writer.WriteBigEndianInt16(m_Division)
 
     data = New Byte(3) {0, &HFF, &H2F, 0}
-    m_TrackData.Write(data, 0, 4)
 
     writer.WriteString(m_TrackHeader)
-    ' The length is taken after the end-of-track event is appended, so it counts that event.
-    writer.WriteBigEndianInt32(CInt(m_TrackData.Length))
+    ' The end-of-track event is written after the track data, and not kept in it, so the length
+    ' counts its 4 bytes.
+    writer.WriteBigEndianInt32(CInt(m_TrackData.Length + 4))
 
     fs.Write(m_TrackData.ToArray(), 0, CInt(m_TrackData.Length))
+    fs.Write(data, 0, 4)
     fs.Close()
   End Sub
 
@@ -106,8 +107,9 @@ Public Class MIDIFile
 
     If m_HitCount > 1 Then
 
-      ' The previous hit's note-off already advanced the clock by the note length.
-      hitTime -= m_HitLength
+      ' The previous hit's note-off already advanced the clock by the note length. A hit closer
+      ' than that follows the note-off at once.
+      hitTime = Math.Max(hitTime - m_HitLength, 0)
     End If
 
     Dim writer As New AudioStreamWriter(m_TrackData, 1)
@@ -122,11 +124,11 @@ Public Class MIDIFile
 
   Public Sub SetTrackText(text As String)
 
-    ' Text meta event at delta 0, followed by a one-byte length.
+    ' Text meta event at delta 0, followed by its length as a variable-length quantity.
     Dim data() As Byte = New Byte(2) {0, &HFF, 3}
     m_TrackData.Write(data, 0, data.Length)
 
-    m_TrackData.WriteByte(CByte(text.Length))
+    Call New AudioStreamWriter(m_TrackData, 1).WriteVarLen(text.Length)
     m_TrackData.Write(Utilities.Latin1.GetBytes(text), 0, text.Length)
   End Sub
 

@@ -81,7 +81,7 @@ Public Class TimeScale
           s = CSng(Format(s, "0.0"))
           lineX = CInt((s - firstSecond) * m_SampleRate * m_Scale)
 
-          If group = 10 Then
+          If group Mod 10 = 0 Then
 
             lineLength = 11
             e.Graphics.DrawString(Utilities.SecondsToTime(s, "00"),
@@ -99,6 +99,9 @@ Public Class TimeScale
           group += 1
           e.Graphics.DrawLine(pen, lineX, 0, lineX, lineLength)
         Next
+
+        pen.Dispose()
+        brush.Dispose()
       End If
 
     Catch ex As Exception

@@ -112,6 +112,7 @@ Imports System.Drawing.Drawing2D
             'Paint along the top of the displayrectangle: a horizontal gradient (active captions) to the right
             Dim theGradientBrush As New LinearGradientBrush(lblTitle.DisplayRectangle, SystemColors.ActiveCaption, SystemColors.GradientActiveCaption, LinearGradientMode.Horizontal)
             e.Graphics.FillRectangle(theGradientBrush, lblTitle.DisplayRectangle)
+            theGradientBrush.Dispose()
             Using theStringFormat As New StringFormat(StringFormatFlags.NoClip)
                 theStringFormat.LineAlignment = StringAlignment.Center
                 theStringFormat.Alignment = StringAlignment.Near

@@ -301,6 +301,8 @@ Public Class WaveformViewer
     Dim pointcount As Integer
 
     Try
+      ' Nothing is drawn until Redraw has read a file.
+      If Not Me.m_Loaded Then Exit Sub
       Me.m_ScrollPos = ((Me.m_WaveformPoints.Length / Me.HScrollBar1.Maximum) * Me.HScrollBar1.Value)
       pointcount = CInt(Math.Min(Me.picCanvas.Width / Me.m_Scale, Me.m_WaveformPoints.Length))
 

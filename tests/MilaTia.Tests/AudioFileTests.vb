@@ -45,8 +45,11 @@ Public Class AudioFileTests
             End If
         End Using
 
-        Dim audioFile = AudioFileFactory.GetAudioFile(fileName)
-        Dim channels = If(ext = ".wav", 2, 1)
+        Dim audioFile As AudioFileBase, channels = If(ext = ".wav", 2, 1)
+        Using New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read) ' another reader, sharing it for reading only
+            audioFile = AudioFileFactory.GetAudioFile(fileName)
+            Assert.Equal(expected.Length \ channels, audioFile.Samples.GetLength(1))
+        End Using
         Assert.Equal(CByte(channels), audioFile.Channels)
         Assert.Equal(If(ext = ".wav", 8000L, 44100L), audioFile.SampleRate)
         Assert.Equal(CByte(If(ext = ".wav", 16, 8)), audioFile.BitsPerSample)
@@ -61,6 +64,10 @@ Public Class AudioFileTests
             Next
             Assert.Equal(expected.Max(Function(v) Math.Abs(v)), opened.MaxSample, 4)
         Next
+        ' Cut after its first four bytes, the file is refused, not searched for ever.
+        File.WriteAllBytes(fileName, File.ReadAllBytes(fileName).Take(4).ToArray())
+        Dim opening = Task.Run(Sub() AudioFileFactory.GetAudioFile(fileName))
+        Assert.IsType(Of EndOfStreamException)(Assert.Throws(Of AggregateException)(Function() opening.Wait(10000)).InnerException)
     End Sub
 
     <Theory>
@@ -72,10 +79,13 @@ Public Class AudioFileTests
     <InlineData(".aif", 8, 2)>
     <InlineData(".aiff", 16, 1)>
     <InlineData(".aiff", 16, 2)>
+    <InlineData(".wav", 32, 1)>
+    <InlineData(".aif", 32, 1)>
     Public Sub WhatSaveWritesOpenReadsBack(ext As String, bits As Byte, channels As Integer)
         Dim fileName = Path.Combine(NewTempFolder(), "saved" & ext)
         Dim samples = Wave(channels, 300)
         samples(0, 0) = -1.0F ' full scale negative
+        samples(0, 1) = 1.0F ' and positive
         WriteAudioFile(fileName, samples, bits, 22050)
 
         Dim audioFile = AudioFileFactory.GetAudioFile(fileName)
@@ -84,12 +94,16 @@ Public Class AudioFileTests
         Assert.Equal(CByte(channels), audioFile.Channels)
         Assert.Equal(22050L, audioFile.SampleRate)
         Assert.Equal(300, audioFile.SampleFrames)
-        Dim oneStep = 2 / 256 ^ (bits \ 8)
+        Dim oneStep = 2 / 256 ^ Math.Min(bits \ 8, 3) ' a Single holds 24 bits
         For c = 0 To channels - 1
             For i = 0 To 299
                 Assert.InRange(audioFile.Samples(c, i) - samples(c, i), -oneStep, oneStep)
             Next
         Next
+        Dim stream As New MemoryStream ' the rate as an 80-bit number, here little-endian
+        Call New AudioStreamWriter(stream, 1).WriteLongDouble(audioFile.SampleRate, False)
+        stream.Position = 0
+        Assert.Equal(22050.0, New AudioStreamReader(stream, 1).ReadLongDouble())
     End Sub
 
     <Theory>
@@ -191,6 +205,8 @@ Public Class AudioFileTests
         midiFile.AddHit(1000, 100)
         midiFile.AddHit(500, 50)
         midiFile.Save(Path.Combine(folder, "first.mid"))
+        midiFile.Save(Path.Combine(folder, "again.mid"))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(folder, "first.mid")), File.ReadAllBytes(Path.Combine(folder, "again.mid")))
 
         Dim opened As New MIDIFile
         opened.Open(Path.Combine(folder, "first.mid"))

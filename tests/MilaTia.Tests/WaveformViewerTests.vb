@@ -113,7 +113,7 @@ Public Class WaveformViewerTests
                 Dim dark = Function(x As Integer, y As Integer) bitmap.GetPixel(x, y).R < 128
                 For x = 0 To 240 Step 10
                     Assert.True(dark(x, 2), "tick at " & x)
-                    Assert.Equal(x = 100 OrElse x = 200, dark(x, 9))
+                    Assert.Equal(x Mod 100 = 0, dark(x, 9))
                     Assert.False(dark(x + 5, 2))
                 Next
             End Using
