@@ -17,11 +17,10 @@ Public NotInheritable Class Logging
 
         Dim MsgButtonVal As String = ex.ToString & vbNewLine & vbNewLine & "Do you wish to save this error to a log file?"
         ' Choosing No discards the error without writing anything.
-        Dim chosenVal As Integer = MsgBox((MsgButtonVal), CShort(MsgBoxStyle.Critical + MsgBoxStyle.YesNo + MsgBoxStyle.Question), applicationName & " Error")
+        Dim chosenVal As Integer = MsgBox((MsgButtonVal), CShort(MsgBoxStyle.Critical + MsgBoxStyle.YesNo), applicationName & " Error")
         If chosenVal = MsgBoxResult.Yes Then
-            ' The date parts are not zero-padded, so month 1, day 12 and month 11, day 2 both
-            ' give "112". When two names collide, WriteAllText overwrites the earlier log.
-            Dim logFiePath As String = logFilePath & "\" & applicationName & " - " & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second & ".log"
+            ' The date parts are zero-padded (yyyyMMddHHmmss), so no two times give one name.
+            Dim logFiePath As String = logFilePath & "\" & applicationName & " - " & Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture) & ".log"
             IO.Directory.CreateDirectory(logFilePath)
             IO.File.WriteAllText(logFiePath, ex.ToString)
         End If

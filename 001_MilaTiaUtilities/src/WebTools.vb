@@ -69,8 +69,9 @@ Public Class WebTools
             Dim expr As New Regex("mail exchanger = (?<server>[^\\\s]+)")
 
             Dim strResults As String = ""
-            ' Reads nslookup's output until the stream has no more characters.
-            While validResults.Peek > -1
+            ' Reads nslookup's output to its end. EndOfStream waits for more output, where Peek
+            ' gives -1 as soon as the pipe holds nothing yet.
+            While Not validResults.EndOfStream
                 ' go through each email address and add them to an array
                 strResults = validResults.ReadLine
                 ' The server name ends at whitespace or a backslash.
@@ -79,6 +80,8 @@ Public Class WebTools
                     MailServerList.Add(m.Groups("server").Value)
                 End If
             End While
+            proc.WaitForExit()
+            proc.Close()
             ' Finding a mail exchanger is not enough: the domain name itself must also resolve
             ' in DNS. A SocketException from that lookup returns False.
             If MailServerList.Count > 0 Then
