@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Specialized;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -88,6 +89,7 @@ namespace MilaTia.PayPal
 		
 		protected override void OnInit(EventArgs e)
 		{
+			base.OnInit(e);
 			HttpWebRequest httpWebRequest = null;
 			HttpWebResponse httpWebResponse = null;
 			string text = base.Page.Request.Form["item_number"];
@@ -109,7 +111,15 @@ namespace MilaTia.PayPal
 			StreamWriter streamWriter = new StreamWriter(httpWebRequest.GetRequestStream());
 			streamWriter.Write(text3);
 			streamWriter.Close();
-			httpWebResponse = (HttpWebResponse)httpWebRequest.GetResponse();
+			try
+			{
+				httpWebResponse = (HttpWebResponse)httpWebRequest.GetResponse();
+			}
+			catch (WebException ex) when (ex.Response is HttpWebResponse)
+			{
+				// An error status throws; its response goes on to the HttpError branch below.
+				httpWebResponse = (HttpWebResponse)ex.Response;
+			}
 			if (httpWebResponse.StatusCode == HttpStatusCode.OK)
 			{
 				StreamReader streamReader = new StreamReader(httpWebResponse.GetResponseStream());
@@ -118,12 +128,12 @@ namespace MilaTia.PayPal
 				string text5 = text4;
 				if (Operators.CompareString(text5, "VERIFIED", false) == 0)
 				{
-					if (Operators.CompareString(base.Page.Request.Form["payment_status"].ToUpper(), "COMPLETED", false) == 0)
+					if (Operators.CompareString((base.Page.Request.Form["payment_status"] ?? "").ToUpper(), "COMPLETED", false) == 0)
 					{
 						ResponderControl.PaymentVerifiedEventHandler paymentVerifiedEvent = this.PaymentVerifiedEvent;
 						if (paymentVerifiedEvent != null)
 						{
-							paymentVerifiedEvent(text, Conversions.ToSingle(base.Page.Request.Form["mc_gross"]), base.Page.Request.Form["receiver_email"], base.Page.Request.Form);
+							paymentVerifiedEvent(text, Convert.ToSingle(base.Page.Request.Form["mc_gross"], CultureInfo.InvariantCulture), base.Page.Request.Form["receiver_email"], base.Page.Request.Form);
 						}
 					}
 				}

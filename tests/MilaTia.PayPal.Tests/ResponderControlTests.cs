@@ -37,6 +37,7 @@ namespace MilaTia.PayPal.Tests
         [InlineData(null, "200", "Completed", "<span id=\"Result\">Payment for order {0} not verified: INVALID</span>")]
         [InlineData("DECLINED", "200", "Completed", "<span id=\"Result\">Payment for order {0} not verified: DECLINED</span>")]
         [InlineData("VERIFIED", "202", "Completed", "<span id=\"Result\">PayPal answered HTTP 202 for order {0}</span>")]
+        [InlineData("VERIFIED", "500", "Completed", "<span id=\"Result\">PayPal answered HTTP 500 for order {0}</span>")]
         public void RaisesPaymentVerified_OnlyForVerifiedAndCompleted_PaymentError_OrHttpError(string answer, string status, string paymentStatus, string shown)
         {
             Assert.Contains(string.Format(shown, order), Notify(answer, status, paymentStatus));
