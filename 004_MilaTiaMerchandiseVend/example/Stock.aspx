@@ -5,4 +5,5 @@
   <asp:ValidationSummary ID="Errors" runat="server" />
   <shop:MaintainStockControl ID="Upkeep" runat="server" UploadFolderUrl="~/Uploads" ImageViewerUrl="Image.aspx"
     ViewButtonImageUrl="view.svg" />
+  <asp:ScriptManager ID="Scripts" runat="server" />
 </form></body></html>

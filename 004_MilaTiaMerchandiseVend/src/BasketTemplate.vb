@@ -101,10 +101,10 @@ Public NotInheritable Class BasketTemplate
 
             ' Subscribers set the quantity shown for this row.
             RaiseEvent ItemDataBinding(quantity, value)
-
-            m_Binding = False
         Catch ex As Exception
 
+        Finally
+            m_Binding = False
         End Try
     End Sub
 

@@ -58,9 +58,10 @@ Public NotInheritable Class CheckboxTemplate
             checkbox.Attributes.Add(m_DataFieldName, data)
 
             RaiseEvent ItemDataBinding(checkbox, data)
-            m_Binding = False
         Catch ex As Exception
 
+        Finally
+            m_Binding = False
         End Try
     End Sub
 

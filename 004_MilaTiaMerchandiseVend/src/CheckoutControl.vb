@@ -579,7 +579,7 @@ Public NotInheritable Class CheckoutControl
 			' Empty basket
 			Me.ShoppingCart.Clear()
 
-			Me.Page.Response.Redirect("https://www.paypal.com/xclick/business=" & m_PayPalEmailAddress & "&item_name=" & m_PayPalPaymentDescription & "&item_number=" & _
+			Me.Page.Response.Redirect("https://www.paypal.com/xclick/business=" & HttpUtility.UrlEncode(m_PayPalEmailAddress) & "&item_name=" & HttpUtility.UrlEncode(m_PayPalPaymentDescription) & "&item_number=" & _
 																Page.Session("OrderNumber") & "&amount=" & totalCost & "&no_shipping=1&no_note=1&currency_code=GBP&bn=PP-BuyNowBF&payer_email=" & Uri.EscapeDataString(EmailField.Text))
 		End If
 	End Sub

@@ -22,15 +22,17 @@ Public NotInheritable Class DisplayImageControl
     End Sub
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
 
         ' A missing StockID converts to 0, which skips the image write, so the page renders as
         ' usual.
         Dim stockID As Integer = CInt(Page.Request.QueryString("StockID"))
         Dim buffer As Byte()
-        ' Zero or negative IDs, and images with no bytes, leave the response untouched.
+        ' Zero or negative IDs, IDs with no stock record, and images with no bytes, leave the
+        ' response untouched.
         If stockID > 0 Then
             buffer = MilaTia.MerchandiseVend.Stock.GetStockImage(stockID)
-            If buffer.Length > 0 Then
+            If buffer IsNot Nothing AndAlso buffer.Length > 0 Then
                 ' Clear drops any markup buffered so far, so the body holds only the image bytes.
                 Page.Response.Clear()
                 Page.Response.Expires = 0
@@ -38,6 +40,8 @@ Public NotInheritable Class DisplayImageControl
                 Page.Response.AppendHeader("Pragma", "no-cache")
                 Page.Response.BinaryWrite(buffer)
                 Page.Response.Flush()
+                ' Ending the response here keeps the page's markup from following the image bytes.
+                Page.Response.End()
             End If
         End If
 

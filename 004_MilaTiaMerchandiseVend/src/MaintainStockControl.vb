@@ -1329,7 +1329,7 @@ Public NotInheritable Class MaintainStockControl
       .ItemTemplate = New LabelTemplate("Description")
 
       .EditItemTemplate = New RequiredFieldTemplate("Description", _
-                                     "You must enter Description.", _
+                                     Me.DescriptionErrorMessage, _
                                      Me.DescriptionColumnWidth, _
                                      250, _
                                      Me.TextBoxSkinID)
@@ -1349,7 +1349,7 @@ Public NotInheritable Class MaintainStockControl
       .ItemTemplate = New LabelTemplate("Artist")
 
       .EditItemTemplate = New RequiredFieldTemplate("Artist", _
-                                     "You must enter Artist.", _
+                                     Me.ArtistErrorMessage, _
                                      Me.ArtistColumnWidth, _
                                      50, _
                                      Me.TextBoxSkinID)
@@ -1518,9 +1518,10 @@ Public NotInheritable Class MaintainStockControl
 #Region "Handlers"
 
   Private Sub AddButton_Click(ByVal source As Object, ByVal e As EventArgs) Handles AddButton.Click
-    ' With no posted file nothing is added and the fields keep their text. This also covers a
-    ' postback where client-side validation did not run.
-    If ImageFileField.HasFile Then
+    ' With no posted file, or with fields that fail the validators (checked here again for a
+    ' postback where client-side validation did not run), nothing is added and the fields keep
+    ' their text.
+    If ImageFileField.HasFile AndAlso Me.Page.IsValid Then
       Dim fileData As Byte() = GetImageData(Me.ImageFileField)
 
       ' The field texts are passed as entered. The range validators are what limit them: prices
@@ -1535,6 +1536,7 @@ Public NotInheritable Class MaintainStockControl
 
       ' Cleared only after a successful add, so a failed call leaves the entries in place.
       Me.DescriptionField.Text = String.Empty
+      Me.ArtistField.Text = String.Empty
       Me.PriceField.Text = String.Empty
       Me.DeliveryCostField.Text = String.Empty
       Me.QuantityField.Text = String.Empty
@@ -1629,13 +1631,13 @@ Public NotInheritable Class MaintainStockControl
       'Register the row updating and deleting controls to ScriptManager if the control is on an AJAX-enabled page
       If (Not (e.Row.DataItem Is Nothing)) Then
         ' DataItem is set only while the grid is binding, so buttons are registered on binding
-        ' passes and not on rows rebuilt from view state. The state must equal Edit or Normal
-        ' exactly for a row to match.
-        If (e.Row.RowState = DataControlRowState.Edit) Then
+        ' passes and not on rows rebuilt from view state. RowState is a set of flags: an
+        ' alternating row is Alternate, or Edit Or Alternate while it is edited.
+        If ((e.Row.RowState And DataControlRowState.Edit) = DataControlRowState.Edit) Then
           ' Update is registered for a full postback so that a file chosen in the edit row's
           ' upload control reaches RowUpdating.
           Me.m_ScriptManager.RegisterPostBackControl(e.Row.FindControl("UpdateButton"))
-        ElseIf (e.Row.RowState = DataControlRowState.Normal) Then
+        ElseIf ((e.Row.RowState And Not DataControlRowState.Alternate) = DataControlRowState.Normal) Then
           Me.m_ScriptManager.RegisterPostBackControl(e.Row.FindControl("DeleteButton"))
         End If
       End If

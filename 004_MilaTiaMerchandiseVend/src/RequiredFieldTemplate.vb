@@ -12,7 +12,7 @@ Imports System.Web.UI.WebControls
 Public Class RequiredFieldTemplate
     Implements IBindableTemplate
 
-    Private ValidateField As New RequiredFieldValidator
+    Private ValidateField As RequiredFieldValidator
     Private m_DataFieldName As String
     Private m_NoValueErrorMessage As String
     Private m_FieldWidth As Integer
@@ -43,6 +43,8 @@ Public Class RequiredFieldTemplate
         txt.Width = m_FieldWidth
         txt.MaxLength = m_MaxLength
 
+        ' A validator of its own for each row: one control can have only one parent.
+        ValidateField = New RequiredFieldValidator
         With ValidateField
             .ID = txt.ID & "RequiredFieldValidator"
             .ControlToValidate = txt.ID

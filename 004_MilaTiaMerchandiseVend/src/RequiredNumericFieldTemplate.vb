@@ -10,7 +10,7 @@ Imports System.Web.UI.WebControls
 Public NotInheritable Class RequiredNumericFieldTemplate
     Inherits RequiredFieldTemplate
 
-    Private ValidateRange As New RangeValidator
+    Private ValidateRange As RangeValidator
     Private m_InvalidValueErrorMessage As String
     Private m_MinValue As Single
     Private m_MaxValue As Single
@@ -25,8 +25,9 @@ Public NotInheritable Class RequiredNumericFieldTemplate
                    ByVal numberType As ValidationDataType, _
                    ByVal skinID As String)
 
-        ' MaxLength is the length of maxValue as text. For example, 250 gives 3 and 99.5 gives 4.
-        MyBase.New(dataFieldName, noValueErrorMessage, fieldWidth, maxValue.ToString.Length, skinID)
+        ' MaxLength is the length of the longer bound as text with group separators and two
+        ' decimals, so every value in range fits. For example, 999999 gives 10 ("999,999.00").
+        MyBase.New(dataFieldName, noValueErrorMessage, fieldWidth, Math.Max(minValue.ToString("N").Length, maxValue.ToString("N").Length), skinID)
         m_InvalidValueErrorMessage = invalidValueErrorMessage
         m_MinValue = minValue
         m_MaxValue = maxValue
@@ -38,6 +39,8 @@ Public NotInheritable Class RequiredNumericFieldTemplate
     ''' validator.
     ''' </summary>
     Protected Overrides Sub OnAddValidators(ByVal placeHolder As PlaceHolder, ByVal controlToValidate As String)
+        ' A validator of its own for each row: one control can have only one parent.
+        ValidateRange = New RangeValidator
         With ValidateRange
             .ID = controlToValidate & "RangeValidator"
             .ControlToValidate = controlToValidate

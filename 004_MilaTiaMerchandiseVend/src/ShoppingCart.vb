@@ -23,6 +23,16 @@ Friend NotInheritable Class ShoppingCart
     ''' </summary>
     Public Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        m_PercentageTax = info.GetSingle("PercentageTax")
+    End Sub
+
+    ''' <summary>
+    ''' Dictionary writes only its own entries, so the tax rate is added here and read back by the
+    ''' deserialization constructor.
+    ''' </summary>
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("PercentageTax", m_PercentageTax)
     End Sub
 
     ''' <summary>

@@ -138,8 +138,9 @@ Public NotInheritable Class Stock
     Public Shared Function GetStockItemPrice(ByVal ID As Integer) As Single
         ' This opens a separate connection through GetStockItem.
         Dim currentItem As SalesDataSet.StockRow = GetStockItem(ID)
+        ' Returns 0 when no stock record has this ID.
         If currentItem Is Nothing Then
-            Return ""
+            Return 0
         End If
         Return currentItem.Price
     End Function

@@ -59,6 +59,7 @@ Public Class MerchandiseVendDataTests
 
         Assert.Null(Stock.GetStockItem(id + 1))
         Assert.Equal("", Stock.GetStockDescription(id + 1))
+        Assert.Equal(0F, Stock.GetStockItemPrice(id + 1))
         Assert.Null(Stock.GetStockImage(id + 1))
     End Sub
 

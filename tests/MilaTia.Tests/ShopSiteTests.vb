@@ -133,7 +133,9 @@ Public Class StockUpkeepPageTests
         Dim description = ShopBrowser.Unique("Poster")
         Dim id = browser.AddStock(description, "12.50", "3")
         Assert.Matches(description & "<.*£12\.50.*£2\.00.*>3<", browser.Html)
-        Assert.Equal(ShopBrowser.Red, browser.Image(id).Take(ShopBrowser.Red.Length))
+        Assert.Equal(ShopBrowser.Red, browser.Image(id))
+        Assert.Empty(browser.AddStock(ShopBrowser.Unique("Pin"), "", "1"))
+        Assert.Contains("<li>You must enter Price.</li>", browser.Html)
         browser.ClickImage(browser.InRow(description, "IDImageButton"))
         Assert.Contains("<img src=""Image.aspx?StockID=" & id & """", browser.Html)
     End Sub
@@ -144,9 +146,11 @@ Public Class StockUpkeepPageTests
         Dim id = browser.AddStock(description, "5.00", "4")
         browser.PostBack(browser.InRow(description, "EditButton"))
         Dim row = browser.InRow(description, "")
+        ' the price box's maxlength lets a price such as 1234.50 be typed
+        Assert.InRange(CInt(ShopBrowser.Attr(Regex.Match(browser.Html, "<input[^>]*" & Regex.Escape(row & "PriceTextBox") & "[^>]*>").Value, "maxlength")), "1234.50".Length, Integer.MaxValue)
         browser.Post("__EVENTTARGET", row & "UpdateButton", row & "DescriptionTextBox", description & " v2", row & "PriceTextBox", "6.25", row & "IDFileUpload", ShopBrowser.Blue)
         Assert.Matches(description & " v2<.*£6\.25", browser.Html)
-        Assert.Equal(ShopBrowser.Blue, browser.Image(id).Take(ShopBrowser.Blue.Length))
+        Assert.Equal(ShopBrowser.Blue, browser.Image(id))
     End Sub
 
     <Fact>
@@ -157,10 +161,13 @@ Public Class StockUpkeepPageTests
         Assert.Contains("<li>Cannot delete a stock item which is currently on an Order.</li>", browser.Html)
         Assert.Contains(ordered, browser.Html)
         Dim spare = ShopBrowser.Unique("Badge")
-        browser.AddStock(spare, "1.00", "1")
+        Dim spareID = browser.AddStock(spare, "1.00", "1")
+        ' the page has a ScriptManager: the second, alternating, row's Delete is a full postback too
+        Assert.Contains("'Upkeep$StockGrid$ctl03$DeleteButton'", browser.Html)
         browser.PostBack(browser.InRow(spare, "DeleteButton"))
         Assert.DoesNotContain(spare, browser.Html)
         Assert.DoesNotContain("<li>", browser.Html)
+        Assert.Contains("<span id=""StockImage""></span>", Text.Encoding.UTF8.GetString(browser.Image(spareID)))
     End Sub
 End Class
 
@@ -231,7 +238,7 @@ Public Class CheckoutPageTests
         browser.AddStock(description, "10.00", "5")
         browser.Basket(description, 2)
         browser.Pay()
-        Dim order = Regex.Match(browser.Location, "^https://www\.paypal\.com/xclick/business=sales@shop\.test&.*item_number=(\d+)&amount=28\.8&.*currency_code=GBP").Groups(1).Value
+        Dim order = Regex.Match(browser.Location, "^https://www\.paypal\.com/xclick/business=sales%40shop\.test&.*item_number=(\d+)&amount=28\.8&.*currency_code=GBP").Groups(1).Value
         Assert.NotEmpty(order)
         browser.Open("Checkout.aspx")
         Assert.Contains("Basket is empty", browser.Html)
