@@ -4,25 +4,17 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Runtime.CompilerServices;
 using System.Security.Permissions;
 using System.Web;
 using System.Web.Configuration;
 using System.Web.UI;
 using System.Web.UI.WebControls;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace MilaTia.PayPal
 {
 	[AspNetHostingPermission(SecurityAction.Demand, Level = AspNetHostingPermissionLevel.Minimal), AspNetHostingPermission(SecurityAction.InheritanceDemand, Level = AspNetHostingPermissionLevel.Minimal), ToolboxData("<{0}:ResponderControl runat=\"server\"> </{0}:ResponderControl>"), CLSCompliant(true)]
 	public sealed class ResponderControl : CompositeControl
 	{
-		private ResponderControl.PaymentVerifiedEventHandler PaymentVerifiedEvent;
-		
-		private ResponderControl.PaymentErrorEventHandler PaymentErrorEvent;
-		
-		private ResponderControl.HttpErrorEventHandler HttpErrorEvent;
-		
 		public new int Width
 		{
 			get
@@ -39,77 +31,40 @@ namespace MilaTia.PayPal
 			}
 		}
 		
-		public event ResponderControl.PaymentVerifiedEventHandler PaymentVerified
-		{
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			add
-			{
-				this.PaymentVerifiedEvent += value;
-			}
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove
-			{
-				this.PaymentVerifiedEvent -= value;
-			}
-		}
+		public event PaymentVerifiedEventHandler PaymentVerified;
 		
 		public delegate void PaymentVerifiedEventHandler(string orderNumber, float value, string emailAddress, NameValueCollection payPalData);
 		
-		public event ResponderControl.PaymentErrorEventHandler PaymentError
-		{
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			add
-			{
-				this.PaymentErrorEvent += value;
-			}
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove
-			{
-				this.PaymentErrorEvent -= value;
-			}
-		}
+		public event PaymentErrorEventHandler PaymentError;
 		
 		public delegate void PaymentErrorEventHandler(string orderNumber, string payPalResponse);
 		
-		public event ResponderControl.HttpErrorEventHandler HttpError
-		{
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			add
-			{
-				this.HttpErrorEvent += value;
-			}
-			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove
-			{
-				this.HttpErrorEvent -= value;
-			}
-		}
+		public event HttpErrorEventHandler HttpError;
 		
 		public delegate void HttpErrorEventHandler(string orderNumber, HttpStatusCode statusCode);
 		
 		protected override void OnInit(EventArgs e)
 		{
 			base.OnInit(e);
-			HttpWebRequest httpWebRequest = null;
-			HttpWebResponse httpWebResponse = null;
-			string text = base.Page.Request.Form["item_number"];
-			string text2 = WebConfigurationManager.AppSettings["PayPalUrl"];
-			if (text2 == null || text2.Length == 0)
+			HttpWebResponse httpWebResponse;
+			string orderNumber = Page.Request.Form["item_number"];
+			string payPalUrl = WebConfigurationManager.AppSettings["PayPalUrl"];
+			if (payPalUrl == null || payPalUrl.Length == 0)
 			{
-				text2 = "https://www.paypal.com/cgi-bin/webscr";
+				payPalUrl = "https://www.paypal.com/cgi-bin/webscr";
 			}
 			else
 			{
-				text2 += "/cgi-bin/webscr";
+				payPalUrl += "/cgi-bin/webscr";
 			}
-			httpWebRequest = (HttpWebRequest)WebRequest.Create(text2);
+			HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(payPalUrl);
 			httpWebRequest.Method = "POST";
 			httpWebRequest.ContentType = "application/x-www-form-urlencoded";
-			NameValueCollection form = base.Page.Request.Form;
-			string text3 = string.Join("&", form.AllKeys.SelectMany(key => form.GetValues(key).Select(value => HttpUtility.UrlEncode(key) + "=" + HttpUtility.UrlEncode(value)))) + "&cmd=_notify-validate";
-			httpWebRequest.ContentLength = (long)text3.Length;
+			NameValueCollection form = Page.Request.Form;
+			string validationRequest = string.Join("&", form.AllKeys.SelectMany(key => form.GetValues(key).Select(value => HttpUtility.UrlEncode(key) + "=" + HttpUtility.UrlEncode(value)))) + "&cmd=_notify-validate";
+			httpWebRequest.ContentLength = validationRequest.Length;
 			StreamWriter streamWriter = new StreamWriter(httpWebRequest.GetRequestStream());
-			streamWriter.Write(text3);
+			streamWriter.Write(validationRequest);
 			streamWriter.Close();
 			try
 			{
@@ -123,47 +78,34 @@ namespace MilaTia.PayPal
 			if (httpWebResponse.StatusCode == HttpStatusCode.OK)
 			{
 				StreamReader streamReader = new StreamReader(httpWebResponse.GetResponseStream());
-				string text4 = streamReader.ReadToEnd();
+				string payPalResponse = streamReader.ReadToEnd();
 				streamReader.Close();
-				string text5 = text4;
-				if (Operators.CompareString(text5, "VERIFIED", false) == 0)
+				if (payPalResponse == "VERIFIED")
 				{
-					if (Operators.CompareString((base.Page.Request.Form["payment_status"] ?? "").ToUpper(), "COMPLETED", false) == 0)
+					if ((Page.Request.Form["payment_status"] ?? "").ToUpper() == "COMPLETED")
 					{
-						ResponderControl.PaymentVerifiedEventHandler paymentVerifiedEvent = this.PaymentVerifiedEvent;
-						if (paymentVerifiedEvent != null)
-						{
-							paymentVerifiedEvent(text, Convert.ToSingle(base.Page.Request.Form["mc_gross"], CultureInfo.InvariantCulture), base.Page.Request.Form["receiver_email"], base.Page.Request.Form);
-						}
+						PaymentVerified?.Invoke(orderNumber, Convert.ToSingle(Page.Request.Form["mc_gross"], CultureInfo.InvariantCulture), Page.Request.Form["receiver_email"], Page.Request.Form);
 					}
 				}
 				else
 				{
-					ResponderControl.PaymentErrorEventHandler paymentErrorEvent = this.PaymentErrorEvent;
-					if (paymentErrorEvent != null)
-					{
-						paymentErrorEvent(text, text4);
-					}
+					PaymentError?.Invoke(orderNumber, payPalResponse);
 				}
 			}
 			else
 			{
-				ResponderControl.HttpErrorEventHandler httpErrorEvent = this.HttpErrorEvent;
-				if (httpErrorEvent != null)
-				{
-					httpErrorEvent(text, httpWebResponse.StatusCode);
-				}
+				HttpError?.Invoke(orderNumber, httpWebResponse.StatusCode);
 			}
 		}
 		
 		protected override void CreateChildControls()
 		{
-			this.Controls.Clear();
-			if (base.DesignMode)
+			Controls.Clear();
+			if (DesignMode)
 			{
 				Label label = new Label();
 				label.Text = "PayPal Responder Control";
-				this.Controls.Add(label);
+				Controls.Add(label);
 			}
 		}
 	}
