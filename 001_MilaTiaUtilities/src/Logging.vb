@@ -11,18 +11,18 @@ Public NotInheritable Class Logging
     ''' </summary>
     ''' <param name="ex"></param>
     ''' <param name="applicationName">name of your application</param>
-    ''' <param name="logFilePath">full path to the log file to save to</param>
+    ''' <param name="logFilePath">folder to save the log file in</param>
     ''' <remarks></remarks>
     Public Shared Sub LogException(ByRef ex As Exception, ByVal applicationName As String, ByVal logFilePath As System.String)
 
-        Dim MsgButtonVal As String = ex.ToString & vbNewLine & vbNewLine & "Do you wish to save this error to a log file?"
+        Dim message As String = ex.ToString & vbNewLine & vbNewLine & "Do you wish to save this error to a log file?"
         ' Choosing No discards the error without writing anything.
-        Dim chosenVal As Integer = MsgBox((MsgButtonVal), CShort(MsgBoxStyle.Critical + MsgBoxStyle.YesNo), applicationName & " Error")
+        Dim chosenVal As Integer = MsgBox(message, MsgBoxStyle.Critical + MsgBoxStyle.YesNo, applicationName & " Error")
         If chosenVal = MsgBoxResult.Yes Then
             ' The date parts are zero-padded (yyyyMMddHHmmss), so no two times give one name.
-            Dim logFiePath As String = logFilePath & "\" & applicationName & " - " & Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture) & ".log"
+            Dim logFileName As String = logFilePath & "\" & applicationName & " - " & Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture) & ".log"
             IO.Directory.CreateDirectory(logFilePath)
-            IO.File.WriteAllText(logFiePath, ex.ToString)
+            IO.File.WriteAllText(logFileName, ex.ToString)
         End If
 
     End Sub

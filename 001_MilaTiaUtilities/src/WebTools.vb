@@ -72,7 +72,7 @@ Public Class WebTools
             ' Reads nslookup's output to its end. EndOfStream waits for more output, where Peek
             ' gives -1 as soon as the pipe holds nothing yet.
             While Not validResults.EndOfStream
-                ' go through each email address and add them to an array
+                ' each mail server that nslookup names is added to the list
                 strResults = validResults.ReadLine
                 ' The server name ends at whitespace or a backslash.
                 Dim m As Match = expr.Match(strResults)
@@ -86,8 +86,7 @@ Public Class WebTools
             ' in DNS. A SocketException from that lookup returns False.
             If MailServerList.Count > 0 Then
                 Try
-                    Dim IPs As New IPHostEntry
-                    IPs = Dns.GetHostEntry(VerifyDomain)
+                    Dns.GetHostEntry(VerifyDomain)
                     'if true then the emailadress is valid
                     Return True
                 Catch ex As Sockets.SocketException
