@@ -43,11 +43,11 @@ Public Class AIFFile
     End Function
 
     Protected Overrides Sub OnReadDataChunk(ByVal audioStreamReader As AudioStreamReader)
-        Dim dataChunkID As Long = audioStreamReader.ReadBigEndianInt32()
         Dim chunkSize As Long = audioStreamReader.ReadBigEndianInt32()
-        Dim dataChunkOffset As Long = audioStreamReader.ReadBigEndianInt32()
+        Dim offset As Long = audioStreamReader.ReadBigEndianInt32()
+        Dim blockSize As Long = audioStreamReader.ReadBigEndianInt32()
 
-        m_DataChunkPaddingCount = (dataChunkID - 8) - (m_SampleFrames * m_Channels * m_WordLength)
+        m_DataChunkPaddingCount = (chunkSize - 8) - (m_SampleFrames * m_Channels * m_WordLength)
         If m_DataChunkPaddingCount > audioStreamReader.BaseStream.Length - audioStreamReader.BaseStream.Position Then
             Throw New System.IO.InvalidDataException()
         End If
@@ -56,7 +56,7 @@ Public Class AIFFile
     End Sub
 
     Protected Overrides Sub OnReadFormatChunk(ByVal audioStreamReader As AudioStreamReader)
-        Dim formatChunkId As Long = audioStreamReader.ReadBigEndianInt32()
+        Dim chunkLength As Long = audioStreamReader.ReadBigEndianInt32()
         'Flip Channels and Bits per sample to maintain consistency
         m_Channels = CByte(audioStreamReader.ReadBigEndianInt16())
         m_SampleFrames = audioStreamReader.ReadBigEndianInt32()

@@ -205,15 +205,13 @@ Public Class AudioStreamWriter
 
   Public Sub WriteSample(value As Single)
 
-    Dim signedValue As Long = SampleToSignedInt(value)
-    WriteIntN(signedValue)
+    WriteIntN(SampleToSignedInt(value))
   End Sub
 
 
   Public Sub WriteBigEndianSample(value As Single)
 
-    Dim signedValue As Long = SampleToSignedInt(value)
-    WriteBigEndianIntN(signedValue)
+    WriteBigEndianIntN(SampleToSignedInt(value))
   End Sub
 
 

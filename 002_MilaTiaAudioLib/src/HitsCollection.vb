@@ -59,7 +59,7 @@ Public NotInheritable Class HitsCollection
       Dim hitLength As Integer = 1500 * (sampleRate / 44100)
 
       ' Starts full so the first loud sample can open a hit.
-      Dim hitCount As Integer = hitLength
+      Dim quietSampleCount As Integer = hitLength
       ' Threshold is a percentage of the peak. For example, 50 with a peak of 1.0 gives 0.5.
       Dim maxTransient As Single = maxSample * (m_Threshold / 100.0F)
       Dim hit As Hit = Nothing
@@ -72,18 +72,18 @@ Public NotInheritable Class HitsCollection
         ' Only channel 0 is examined.
         sample = Math.Abs(samples(0, s))
 
-        If sample > maxTransient AndAlso hitCount >= hitLength Then
+        If sample > maxTransient AndAlso quietSampleCount >= hitLength Then
 
           hit = New Hit
           ' Starts 500 samples (scaled to the rate) before the trigger to keep the attack,
           ' clamped at 0.
           hit.FirstSampleIndex = Math.Max(s - 500 * (sampleRate / 44100), 0)
           Add(hit)
-          hitCount = 0
+          quietSampleCount = 0
 
         ElseIf sample < maxTransient AndAlso Count > 0 Then
 
-          hitCount += 1
+          quietSampleCount += 1
         End If
 
         ' The peak keeps rising until the next hit opens, including over quiet samples.

@@ -77,7 +77,7 @@ Public Class MIDIFile
     Dim data() As Byte
 
     writer.WriteString(m_FileHeader)
-    writer.WriteBigEndianInt32(6)
+    writer.WriteBigEndianInt32(m_HeaderLength)
     writer.WriteBigEndianInt16(m_Format)
     writer.WriteBigEndianInt16(m_NumTracks)
     writer.WriteBigEndianInt16(m_Division)

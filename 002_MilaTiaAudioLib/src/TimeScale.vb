@@ -36,7 +36,7 @@ Public Class TimeScale
         Dim second As Single
         Dim secondSum As Single
         Dim firstSecond As Single
-        Dim l As Single
+        Dim visibleSeconds As Single
         Dim lineX As Integer
         Dim group As Integer
         Dim lineLength As Integer
@@ -65,7 +65,7 @@ Public Class TimeScale
 
         ' Visible seconds. For example, 1000 px at a scale of 0.001 and 44100 Hz shows about
         ' 22.7 s.
-        l = CSng(Width / m_Scale / m_SampleRate)
+        visibleSeconds = CSng(Width / m_Scale / m_SampleRate)
 
         Dim pen As New Pen(ForeColor)
         Dim brush As New SolidBrush(ForeColor)
@@ -75,7 +75,7 @@ Public Class TimeScale
         ' label.
         group = group Mod 10
 
-        For s = secondSum To secondSum + l Step second
+        For s = secondSum To secondSum + visibleSeconds Step second
 
           ' Rounds to one decimal so the floating step does not drift.
           s = CSng(Format(s, "0.0"))

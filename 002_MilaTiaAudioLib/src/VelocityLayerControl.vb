@@ -57,8 +57,8 @@ Imports MilaTia.Utilities.Logging
     ''' One element with the range and the audio file's short name.
     ''' </summary>
     Public Function ToXml() As String
-        Dim element As New Xml.XmlDocument
-        Dim layer As Xml.XmlElement = element.CreateElement("VelocityLayer")
+        Dim document As New Xml.XmlDocument
+        Dim layer As Xml.XmlElement = document.CreateElement("VelocityLayer")
         layer.SetAttribute("MinVelocity", CStr(MinVelocity))
         layer.SetAttribute("MaxVelocity", CStr(MaxVelocity))
         If m_AudioFile IsNot Nothing Then layer.SetAttribute("AudioFile", m_AudioFile.ShortFileName)

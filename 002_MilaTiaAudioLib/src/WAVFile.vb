@@ -64,7 +64,7 @@ Public Class WAVFile
     audioStreamWriter.WriteInt16(Me.m_BitsPerSample)
   End Sub
 
-  Protected Overrides Function OnGetFileType() As MilaTia.AudioLib.AudioFileBase.AudioFileType
+  Protected Overrides Function OnGetFileType() As AudioFileType
     Return AudioFileType.WAV
   End Function
 
