@@ -21,7 +21,7 @@ Public NotInheritable Class CheckoutControl
 
 	Private m_AllowPaging As Boolean
 	Private m_PageSize As Integer = 10
-	Private m_NoSongsText As String = "Basket is empty"
+	Private m_NoStockText As String = "Basket is empty"
 	Private m_GridSkinID As String
 
 	Private PaymentFieldsTable As HtmlTable
@@ -183,11 +183,11 @@ Public NotInheritable Class CheckoutControl
 
 			.ItemStyle.Width = BasketColumnWidth
 			.ItemStyle.HorizontalAlign = HorizontalAlign.Center
-			Dim FieldDetail As New BasketTemplate("ID")
-			AddHandler FieldDetail.PlusButtonClicked, AddressOf Me.PlusButtonClicked
-			AddHandler FieldDetail.MinusButtonClicked, AddressOf Me.MinusButtonClicked
-			AddHandler FieldDetail.ItemDataBinding, AddressOf BasketDataBinding
-			.ItemTemplate = FieldDetail
+			Dim basketTemplate As New BasketTemplate("ID")
+			AddHandler basketTemplate.PlusButtonClicked, AddressOf Me.PlusButtonClicked
+			AddHandler basketTemplate.MinusButtonClicked, AddressOf Me.MinusButtonClicked
+			AddHandler basketTemplate.ItemDataBinding, AddressOf BasketDataBinding
+			.ItemTemplate = basketTemplate
 		End With
 		StockGrid.Columns.Add(BasketColumn)
 
@@ -712,10 +712,10 @@ Public NotInheritable Class CheckoutControl
 	<Bindable(False), Category("Appearance"), DefaultValue("Basket is empty"), Description("The text that is displayed when the song basket is empty."), Localizable(True)> _
 	Public Property NoStockText() As String
 		Get
-			Return m_NoSongsText
+			Return m_NoStockText
 		End Get
 		Set(ByVal Value As String)
-			m_NoSongsText = Value
+			m_NoStockText = Value
 		End Set
 	End Property
 

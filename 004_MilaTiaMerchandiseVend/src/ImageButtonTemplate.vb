@@ -51,11 +51,11 @@ Public NotInheritable Class ImageButtonTemplate
             ' Get the GridViewRow object that is involved in a databinding event
             Dim row As GridViewRow = CType(placeHolder.NamingContainer, GridViewRow)
             Dim imageButton As ImageButton = CType(placeHolder.NamingContainer.FindControl(m_DataFieldName & "ImageButton"), ImageButton)
-            Dim button As String = CType(DataBinder.Eval(row.DataItem, m_DataFieldName), String)
+            Dim value As String = CType(DataBinder.Eval(row.DataItem, m_DataFieldName), String)
 
             ' The row's field value becomes the command argument, so a RowCommand handler receives
             ' it alongside the fixed command name.
-            imageButton.CommandArgument = button
+            imageButton.CommandArgument = value
             imageButton.CommandName = m_CommandName
         Catch ex As Exception
 

@@ -1288,7 +1288,7 @@ Public NotInheritable Class MaintainStockControl
       .PageSize = Me.PageSize
       .EmptyDataText = Me.NoStockText
       ' This must equal the ID given to StockDataSource. The data source is added to the same
-      ' naming container on 1457 so that the grid can find it.
+      ' naming container at the end of CreateChildControls so that the grid can find it.
       .DataSourceID = "StockDataSource"
       ' "ID" supplies e.Keys in RowDeleting and the key for the delete and update calls.
       .DataKeyNames = New String() {"ID"}
@@ -1697,26 +1697,26 @@ Public NotInheritable Class MaintainStockControl
     ' Path.GetFileName keeps only the last segment of whatever name the browser sent, dropping
     ' any directory part. GetFullPath then resolves the combined path so that the containment
     ' check below sees the real target.
-    Dim savedFileUrl As String = Path.GetFullPath(Path.Combine(uploadFolderPath, Path.GetFileName(fileUpload.FileName)))
+    Dim savedFilePath As String = Path.GetFullPath(Path.Combine(uploadFolderPath, Path.GetFileName(fileUpload.FileName)))
 
     ' Rejects any resolved path that lies outside the upload folder, or that equals the folder
     ' itself, which is what an empty file name resolves to. The HttpException (400) is thrown
     ' before anything is saved, so no stock item or image is written for that request.
-    If (Not savedFileUrl.StartsWith(uploadFolderPath, StringComparison.OrdinalIgnoreCase) OrElse _
-        savedFileUrl.Length = uploadFolderPath.Length) Then
+    If (Not savedFilePath.StartsWith(uploadFolderPath, StringComparison.OrdinalIgnoreCase) OrElse _
+        savedFilePath.Length = uploadFolderPath.Length) Then
       Throw New HttpException(400, "Invalid file name.")
     End If
 
     ' Removes any file of the same name left in the folder, so the bytes read back below are
     ' only those of this upload.
-    If (File.Exists(savedFileUrl)) Then
-      File.Delete(savedFileUrl)
+    If (File.Exists(savedFilePath)) Then
+      File.Delete(savedFilePath)
     End If
 
-    fileUpload.PostedFile.SaveAs(savedFileUrl)
+    fileUpload.PostedFile.SaveAs(savedFilePath)
 
     ' FileMode.Open requires an existing file, which SaveAs has just created.
-    Dim coverFileStream As FileStream = New FileStream(savedFileUrl, FileMode.Open)
+    Dim coverFileStream As FileStream = New FileStream(savedFilePath, FileMode.Open)
     ' VB array bounds are upper indexes, so the length minus one gives exactly Length elements.
     ' For example, a 1024-byte file gives fileData(1023), which has 1024 elements, and an empty
     ' file gives fileData(-1), an empty array. Length is a Long that is narrowed to Integer
@@ -1728,7 +1728,7 @@ Public NotInheritable Class MaintainStockControl
 
     ' The saved copy is removed once its bytes are in memory. The image is kept only as the
     ' returned array, which the callers pass to Stock.
-    File.Delete(savedFileUrl)
+    File.Delete(savedFilePath)
 
     Return fileData
   End Function

@@ -169,7 +169,6 @@ Public NotInheritable Class OrderItems
 
         Try
 
-            Dim items As New SalesDataSet.OrderItemsDataTable
             connection = New OleDbConnection(WebConfigurationManager.ConnectionStrings("MerchandiseVendDB").ConnectionString())
             connection.Open()
             Dim sqlCmd As OleDbCommand = connection.CreateCommand()

@@ -246,17 +246,17 @@ Public NotInheritable Class Stock
                 WebConfigurationManager.ConnectionStrings("MerchandiseVendDB").ConnectionString)
             SalesDBConnection.Open()
 
-            Dim insertCommand As OleDbCommand = SalesDBConnection.CreateCommand()
+            Dim getStockImageCmd As OleDbCommand = SalesDBConnection.CreateCommand()
 
-            insertCommand.CommandType = CommandType.Text
+            getStockImageCmd.CommandType = CommandType.Text
 
             ' Only ImageData is selected, so column 0 of the first row is the image.
-            insertCommand.CommandText = _
+            getStockImageCmd.CommandText = _
             "SELECT ImageData FROM Stock WHERE ID = ?"
 
-            insertCommand.Parameters.Add("@ID", OleDbType.Integer).Value = stockID
+            getStockImageCmd.Parameters.Add("@ID", OleDbType.Integer).Value = stockID
 
-            Dim adapter As New OleDbDataAdapter(insertCommand)
+            Dim adapter As New OleDbDataAdapter(getStockImageCmd)
             Dim stockItemImage As New DataTable()
 
             adapter.Fill(stockItemImage)

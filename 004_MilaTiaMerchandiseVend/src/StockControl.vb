@@ -373,7 +373,7 @@ Public NotInheritable Class StockControl
     End Property
 
     ''' <summary>
-    ''' Gets or sets the URL of the page containing an instance of MilaTia.Utilities.DisplayImageControl 
+    ''' Gets or sets the URL of the page containing an instance of DisplayImageControl 
     ''' which when navigated to displays the image for the selected stock item.
     ''' </summary>
     ''' <value>The URL of the page containing the DisplayImageControl.</value>
