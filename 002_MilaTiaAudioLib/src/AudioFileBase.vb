@@ -369,12 +369,12 @@ Public MustInherit Class AudioFileBase
         Dim clipEndSampleIndex As Integer = CInt(endTime * SampleRate)
         Dim clipLength As Integer = clipEndSampleIndex - clipStartSampleIndex
         Dim fadeInLengthInSamples As Integer = CInt(fadeInDuration * SampleRate)
-        Dim fadeOutEndSampleIndex As Integer = CInt(clipLength - (fadeOutDuration * SampleRate))
+        Dim fadeOutStartSampleIndex As Integer = CInt(clipLength - (fadeOutDuration * SampleRate))
 
         If clipStartSampleIndex > SampleFrames Then Return False 'start in range
         If clipEndSampleIndex > SampleFrames Then Return False 'end in range
         If fadeInLengthInSamples > clipLength Then Return False 'within clip
-        If fadeOutEndSampleIndex < 0 Then Return False 'within clip
+        If fadeOutStartSampleIndex < 0 Then Return False 'within clip
 
         Dim clipSamples(Channels - 1, clipLength - 1) As Single
         Dim clipSamplesIndex As Integer = 0
@@ -389,8 +389,8 @@ Public MustInherit Class AudioFileBase
                 If clipSamplesIndex < fadeInLengthInSamples Then
                     fadeMultiplier = CSng(1 - ((fadeInLengthInSamples - clipSamplesIndex) / fadeInLengthInSamples))
                     'if we're at the end, fade out
-                ElseIf clipSamplesIndex > fadeOutEndSampleIndex Then
-                    fadeMultiplier = CSng(1 - ((clipSamplesIndex - fadeOutEndSampleIndex) / (clipLength - fadeOutEndSampleIndex)))
+                ElseIf clipSamplesIndex > fadeOutStartSampleIndex Then
+                    fadeMultiplier = CSng(1 - ((clipSamplesIndex - fadeOutStartSampleIndex) / (clipLength - fadeOutStartSampleIndex)))
                 End If
 
                 'apply the gain
